@@ -1,0 +1,877 @@
+Imports System.Threading
+Partial Public Class SerialPort
+    ''' <summary>
+    ''' Returns 2 if the voltage check fails, 1 if the current check fails, otherwise the raw stable
+    ''' temperature word. Both hardware checks leave the discharge switch off.
+    ''' </summary>
+    Public Function ComplitFormAtCurrentAndVoltageCriterion(Optional ByVal Curr As Boolean = True, Optional ByVal ICurrVal As Integer = 2000, Optional ByVal CurrentCriterion As Integer = 8, Optional ByVal Volt As Boolean = False, Optional ByVal VoltageCriterion As Integer = 10, Optional ByVal TempSample As Boolean = True, Optional ByRef Temp As Integer = 25) As Integer
+        Dim i As UInt16 = 0
+        Dim temper As Integer = ReadSMBusWord(8, False)
+
+        ' Waits, with no limit, until the same temperature word is read 6 times in a row.
+        Do
+            Application.DoEvents()
+            Dim tmp As Integer = ReadSMBusWord(8, False)
+            If tmp = temper Then
+
+                i = i + 1
+            Else
+                temper = tmp
+                i = 0
+            End If
+        Loop Until i > 5
+
+        i = 0
+        If Volt Then
+            Dim jj As Integer = 0
+
+            Dim tmpTemper, answerVoltage As Integer
+            For jj = 0 To 5
+
+
+                tmpTemper = ReadSMBusWord(9, False)
+
+                answerVoltage = 0
+                If Write("CC-60-15-0-0-0", 5) Then
+                    If Respone IsNot Nothing AndAlso Respone.Length > 3 Then
+
+                        ' The 16-bit value is little-endian: byte 3 is low, byte 4 is high.
+                        answerVoltage = Respone(4) * 256 + Respone(3)
+
+                    End If
+
+                End If
+
+                ' Only readings above 1000 count. Three matches within CurrentCriterion out of at
+                ' most six samples are needed.
+                If answerVoltage > 1000 And tmpTemper > 1000 Then
+                    If Math.Abs(answerVoltage) <= Math.Abs(tmpTemper) + CurrentCriterion And Math.Abs(answerVoltage) >= Math.Abs(tmpTemper) - CurrentCriterion Then
+                        i = i + 1
+                        If i >= 3 Then
+                            Exit For
+                        End If
+
+                    End If
+
+                End If
+
+                Thread.Sleep(1500)
+                Application.DoEvents()
+
+            Next jj
+
+
+        Else
+            i = 3
+        End If
+
+        If i < 3 Then : Return 2 : End If
+
+        i = 0
+
+        If Curr Then
+            Set821Mos(Mos.DisChargeMosOn)
+            Set821Mos(Mos.DisChargeMosOn)
+
+
+            Dim retCurCriter As Boolean = Write821C60Command(Function821CurrentVoltage.DisChargeVoltage, 16800)
+
+            retCurCriter = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, ICurrVal)
+
+
+            Dim CurrVal, Voltage As Integer
+
+            Dim j As Integer = 0
+
+            Do
+                CurrVal = Read821Value(5)
+                Voltage = Val("&h" & ReadSMBusWord(10, True))
+
+                ' Both the load reading and the gauge reading must be within CurrentCriterion of
+                ' ICurrVal. With the defaults that is 1992..2008. Three hits out of 11 samples 1 s
+                ' apart are needed.
+                If Math.Abs(CurrVal) <= Math.Abs(ICurrVal) + CurrentCriterion And Math.Abs(CurrVal) >= Math.Abs(ICurrVal) - CurrentCriterion And Math.Abs(Math.Abs(Voltage) - Math.Abs(ICurrVal)) <= CurrentCriterion Then
+                    i = i + 1
+                    If i >= 3 Then
+                        Set821Mos(Mos.DisChargeMosOff)
+                        Set821Mos(Mos.DisChargeMosOff)
+                        Exit Do
+                    End If
+
+                Else
+                    ' Setpoints are re-sent only on the first three misses.
+                    If j < 3 Then
+                        retCurCriter = Write821C60Command(Function821CurrentVoltage.DisChargeVoltage, 16800)
+
+                        retCurCriter = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, ICurrVal)
+                    End If
+
+                End If
+                Thread.Sleep(1000)
+
+                Application.DoEvents()
+                j = j + 1
+            Loop Until j > 10
+
+        Else : i = 3
+
+        End If
+
+        If i < 3 Then
+            Set821Mos(Mos.DisChargeMosOff)
+            Set821Mos(Mos.DisChargeMosOff)
+
+            Return 1
+        End If
+
+        ' temper is in tenths of a kelvin. 2981 gives Int(298.1 - 273) = 25, so ATMax takes 22 and
+        ' ATMin takes 28.
+        ATMax = TempToAT(Int(temper / 10 - 273) - 3)
+        ATMin = TempToAT(Int(temper / 10 - 273) + 3)
+        Return temper
+    End Function
+
+    Public Function Read821Value(ByVal add As Byte) As Integer
+
+        If Write(String.Format("CC-80-{0}-0-00-00", add.ToString("X2")), 5) Then
+
+
+            If Respone IsNot Nothing Then
+
+
+                ' Zero is returned both for a real zero and when the response is missing or lacks
+                ' the CC 80 header.
+                If Respone(0) = &HCC And Respone(1) = &H80 Then
+
+                    Return Val("&h" & Respone(4).ToString("X2") & Respone(3).ToString("X2"))
+                Else : Return 0
+
+                End If
+            Else : Return 0
+            End If
+
+
+        Else : Return 0
+        End If
+    End Function
+
+    Public Function Set821Mos(ByVal Status As Mos) As Boolean
+        Dim CommandString As String = Nothing
+        Select Case Status
+            Case Mos.BIMosOff
+                CommandString = ("CC-60-19-00-00-00")
+            Case Mos.BIMosOn
+                CommandString = ("CC-60-19-01-00-00")
+            Case Mos.ChgMosOff
+                ' For the charge (18) and discharge (17) switches, byte 01 means off and 00 means
+                ' on. The BI switch (19) uses the opposite, 00 off and 01 on.
+                CommandString = ("CC-60-18-01-00-00")
+
+            Case Mos.ChgMosOn
+                CommandString = ("CC-60-18-00-00-00")
+            Case Mos.DisChargeMosOff
+                CommandString = ("CC-60-17-01-00-00")
+
+            Case Mos.DisChargeMosOn
+                CommandString = ("CC-60-17-00-00-00")
+
+        End Select
+
+        If Write(CommandString, 5) Then
+            Return True
+        Else : Return False
+        End If
+    End Function
+
+
+#Region "821C60Command"
+    Public Function Write821C60Command(ByVal Status As Function821CurrentVoltage, ByVal wWord As Integer) As Boolean
+        Dim CommandString As String = Nothing
+        Select Case Status
+            Case Function821CurrentVoltage.ChargeCurrent
+                CommandString = ("CC-60-0D-{0}-{1}-0")
+            Case Function821CurrentVoltage.ChargeVoltage
+                CommandString = ("CC-60-0C-{0}-{1}-0")
+            Case Function821CurrentVoltage.DisChargeCurrent
+                CommandString = ("CC-60-0F-{0}-{1}-0")
+            Case Function821CurrentVoltage.DisChargeVoltage
+                CommandString = ("CC-60-0E-{0}-{1}-0")
+
+        End Select
+
+        ' wWord is sent low byte first and must fit in 0..65535 to give two hex bytes. 16800 =
+        ' &H41A0 becomes "CC-60-0E-A0-41-0".
+        If Write(String.Format(CommandString, (wWord Mod 256).ToString("X2"), (wWord \ 256).ToString("X2")), 5) = Buffer.Ined Then
+            Return True
+        Else : Return False
+        End If
+    End Function
+#End Region
+
+
+#Region "819Command"
+    Public Function OCCP8051(ByVal sTime As Byte) As Boolean
+
+        If Write(String.Format("CC-60-1A-{0}-0-0", sTime.ToString("x2")), 5) Then
+
+            Dim timeup As Boolean
+            Dim answerArray As Byte() = Respone
+            timeup = False
+            ' timeup is never set, so the loop ends only when a response echoes command 0x1A in
+            ' byte 2.
+            Do
+                answerArray = Respone
+
+                If answerArray IsNot Nothing Then
+                    If answerArray(2) = 26 Then Exit Do
+
+                End If
+                Thread.Sleep(20)
+                Application.DoEvents()
+            Loop While Not timeup
+
+            If answerArray IsNot Nothing Then
+                ' Pass needs the echo plus zero in both result bytes 3 and 4.
+                If answerArray(2) = 26 And answerArray(3) = 0 And answerArray(4) = 0 Then Return True Else Return False
+
+            End If
+
+        Else
+            Return False
+        End If
+    End Function
+
+    Public Function OCP8051(ByVal sTime As Byte) As Boolean
+
+        If Write(String.Format("CC-60-16-{0}-0-0", sTime.ToString("x2")), 5) Then
+
+            Dim timeup As Boolean
+            Dim answerArray As Byte() = Respone
+            timeup = False
+            ' The loop ends only when a response echoes command 0x16 in byte 2.
+            Do
+                answerArray = Respone
+
+                If answerArray IsNot Nothing Then
+                    If answerArray(2) = 22 Then Exit Do
+
+                End If
+                Thread.Sleep(20)
+                Application.DoEvents()
+            Loop While Not timeup
+
+            answerArray = Respone
+            If answerArray IsNot Nothing Then
+                If answerArray(2) = 22 And answerArray(3) = 0 And answerArray(4) = 0 Then Return True Else Return False
+
+            End If
+
+        Else
+            Return False
+        End If
+    End Function
+#End Region
+
+
+    Public Function DataClock(ByVal Run As Boolean, Optional ByVal Div As Integer = 5000, Optional ByVal Civ As Integer = 5000) As Boolean
+        Dim retvalue As Boolean = False
+        ' Run = False skips the test and counts as a pass.
+        If Run = False Then Return True
+
+        retvalue = Write("CC-60-1B-01-00-00", 5)
+        Threading.Thread.Sleep(50)
+
+        Dim answerArray As Byte() = Respone
+        If answerArray IsNot Nothing Then
+
+            ' Only the CC 60 header in the response decides. The Write results in retvalue are not
+            ' checked.
+            If answerArray(0) = &HCC And answerArray(1) = &H60 Then
+                Dim n1 As Integer = answerArray(4) * 256 + answerArray(3)
+
+
+                retvalue = Write("CC-60-1C-01-00-00", 5)
+                Threading.Thread.Sleep(50)
+                answerArray = Respone
+                If answerArray IsNot Nothing Then
+
+                    If answerArray(0) = &HCC And answerArray(1) = &H60 Then
+                        Dim n2 As Integer = answerArray(4) * 256 + answerArray(3)
+                        ' n1 = 9000 and n2 = 6000 passes, since the difference is 3000 and n2 is
+                        ' at least 5000. n1 = 12000 fails, since the difference is 6000.
+                        If (n1 - n2) > Div Then
+
+                            ' A code is a mode letter (F, M, S, or Q for any other mode) followed
+                            ' by the test item code.
+                            sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                            sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.DataClock))
+
+                            Return False
+                        End If
+                        If n2 < Civ Then
+
+
+                            sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                            sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.DataClock))
+
+
+                            Return False
+                        Else : Return True
+                        End If
+
+
+                    Else
+                        sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                        sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.DataClock))
+
+
+                        Return False
+                    End If
+
+
+                Else
+                    sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                    sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.DataClock))
+
+
+                    Return False
+                End If
+
+            Else
+
+                sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.DataClock))
+
+
+                Return False
+            End If
+
+
+        Else
+            sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+            sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.DataClock))
+
+
+            Return False
+        End If
+
+    End Function
+
+    ''' <param name="SetCurr">Setting current value</param>
+    ''' <param name="SetVol">Setting voltage value</param>
+    ''' <param name="MaxCurr">current up criterion</param>
+    ''' <param name="MinCurr">current tow criterion</param>
+    Public Function ChargeOrDischarge(ByRef CurrBox As TextBox, ByVal CH As Boolean, ByVal SetCurr As Integer, ByVal SetVol As Integer, Optional ByVal MaxCurr As Integer = 0, Optional ByVal MinCurr As Integer = 0, Optional ByVal DisChargeVcell As Boolean = False, Optional ByVal Pre As Boolean = False, Optional ByVal DischargeVcelltAL As Integer = 20, Optional ByVal CalibDisChargeCurrent As Boolean = False, Optional ByVal Ivalue As Integer = 30, Optional ByVal bqtype As UInt16 = 2084, Optional ByVal VcellIndex As Byte = 59) As Boolean
+
+        If SetCurr = 0 Then
+            ' SetCurr 0 becomes the midpoint, so Max 2100 and Min 1900 give 2000.
+            SetCurr = Math.Abs((MaxCurr + MinCurr) \ 2)
+
+        End If
+
+
+        If CH Then
+            If Not Set821Mos(Mos.ChgMosOn) Then
+                If Not Set821Mos(Mos.ChgMosOn) Then Set821Mos(Mos.ChgMosOff) : Return False
+            End If
+
+        Else
+            If Not Set821Mos(Mos.DisChargeMosOn) Then
+                If Not Set821Mos(Mos.DisChargeMosOn) Then Set821Mos(Mos.DisChargeMosOn) : Return False
+            End If
+        End If
+
+        ' If either limit is 0, the window becomes SetCurr plus or minus 10.
+        If MaxCurr = 0 Or MinCurr = 0 Then
+            MaxCurr = SetCurr + 10
+            MinCurr = SetCurr - 10
+        End If
+
+        Application.DoEvents()
+        Dim retCurCriter As Boolean
+        If CH Then
+            'Set 821 Charge Voltage
+            retCurCriter = Write821C60Command(Function821CurrentVoltage.ChargeVoltage, SetVol)
+
+            'Set 821 Charge Current 
+            retCurCriter = Write821C60Command(Function821CurrentVoltage.ChargeCurrent, SetCurr)
+
+        Else
+            'Set 821 DisCharge Voltage
+            retCurCriter = Write821C60Command(Function821CurrentVoltage.DisChargeVoltage, SetVol)
+
+            'Set 821 DisCharge Current 
+            retCurCriter = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, SetCurr)
+        End If
+
+
+        ' Lets the load settle before the starting capacity (word 15) is read.
+        Thread.Sleep(800)
+        Dim StartCap As Long = 0
+        Dim stopCap As Long = 0
+        If CH Then
+            StartCap = Val(ReadSMBusWord(15, False))
+        End If
+
+
+        Dim CurrentValue As Long
+        If Not CH Then
+            Dim k As Integer = 0
+            Do
+
+                CurrentValue = Read821Value(5)
+
+                CurrBox.Text = CurrentValue
+
+                ' Load correction: outi = reading - 2000, plus 100 when the reading is exactly
+                ' 2000 below SetCurr. The new command is SetCurr - outi. With SetCurr 2000 and a
+                ' reading of 2050 the first pass commands 1950. A reading of 0 gives -1900 and
+                ' commands 3900. outi has no initializer, so VB keeps its value from the previous
+                ' pass and the offsets add up across passes.
+                If CurrentValue - SetCurr > 3 Or CurrentValue - SetCurr < -3 Then
+                    Dim outi As Double
+                    Dim voltageTmp As Long = CurrentValue - 2000
+                    If CurrentValue - SetCurr = -2000 Then
+                        outi = 100
+                    End If
+                    outi = outi + voltageTmp
+                    If Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, SetCurr - outi) Then
+
+                    End If
+
+                    Application.DoEvents()
+
+                Else
+                    Exit Do
+
+                End If
+                k = k + 1
+
+            Loop Until k > 5
+        End If
+
+        ' Any nonzero calibration result records DISCHARGECURRENTMEASURE and fails the step.
+        If Not CH And CalibDisChargeCurrent Then
+            Select Case bqtype
+                Case 2084
+                    Dim retCurrent As UInt16 = CalibCurrentBQ2084(IIf(SetCurr = 0, Math.Abs(MaxCurr - MinCurr) / 2, SetCurr))
+                    If retCurrent Then
+
+                        sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                        sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.DISCHARGECURRENTMEASURE))
+
+                        Return False
+                    End If
+
+            End Select
+
+        End If
+
+
+        If CH Then
+            Dim j As UInt16 = 0
+            Do
+
+                CurrentValue = Read821Value(7)
+
+                CurrBox.Text = CurrentValue
+
+                ' Setpoints are re-sent, up to 6 times, while the load reads more than 1000 below
+                ' SetCurr.
+                If CurrentValue < SetCurr - 1000 Then
+
+                    retCurCriter = Write821C60Command(Function821CurrentVoltage.ChargeVoltage, SetVol)
+
+                    retCurCriter = Write821C60Command(Function821CurrentVoltage.ChargeCurrent, SetCurr)
+
+                    Application.DoEvents()
+                Else
+                    Exit Do
+
+                End If
+                j = j + 1
+
+            Loop Until j > 5
+        End If
+
+        Dim i As Integer = 0
+        Do
+
+
+            ' On discharge the gauge word has 65536 subtracted, so 63536 becomes -2000. The result
+            ' is compared signed against MinCurr..MaxCurr.
+            CurrentValue = CLng(IIf(Not CH, Val(ReadSMBusWord(10, False)) - 65536, Val(ReadSMBusWord(10, False))))
+
+            CurrBox.Text = CurrentValue
+
+            ' While charging, the first two samples are ignored. Sampling runs up to 21 times, 400
+            ' ms apart.
+            If (CurrentValue >= MinCurr And CurrentValue <= MaxCurr) And IIf(CH, i >= 2, True) Then
+                If DisChargeVcell Then
+                    ' Cell count from SetVol: 3001-4999 is 1, 5001-8999 is 2, 9001-13999 is 3, and
+                    ' anything else, including exact boundaries, is 4. 8400 gives 2.
+                    retCurCriter = TvCells(IIf(SetVol > 3000 And SetVol < 5000, 1, IIf(SetVol > 5000 And SetVol < 9000, 2, IIf(SetVol > 9000 And SetVol < 14000, 3, 4))), DischargeVcelltAL, VcellIndex)
+                End If
+
+
+                If Not CH Then
+
+                    If Not Set821Mos(Mos.DisChargeMosOff) Then
+
+                        retCurCriter = Set821Mos(Mos.DisChargeMosOff)
+                    End If
+
+                    Return True
+                Else
+
+
+                    If Pre Then
+                        If Not Set821Mos(Mos.ChgMosOff) Then
+
+                            retCurCriter = Set821Mos(Mos.ChgMosOff)
+                        End If
+
+                        Return True
+                    Else
+
+
+                        ' Without Pre, charging passes only if capacity rises above StartCap
+                        ' within 7 checks 500 ms apart. Otherwise it records CHRC.
+                        Dim k As Integer = 0
+                        Do
+
+                            Thread.Sleep(500)
+                            stopCap = Val(ReadSMBusWord(15, False))
+
+                            If (stopCap - StartCap) > 0 Then
+                                If Not Set821Mos(Mos.ChgMosOff) Then
+
+                                    retCurCriter = Set821Mos(Mos.ChgMosOff)
+                                End If
+                                Return True
+                            ElseIf k = 6 Then
+                                If Not Set821Mos(Mos.ChgMosOff) Then
+
+                                    retCurCriter = Set821Mos(Mos.ChgMosOff)
+                                End If
+
+                                sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                                sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.CHRC))
+
+                                Return False
+                            End If
+                            k = k + 1
+
+                        Loop Until k > 6
+                    End If
+
+
+                End If
+            End If
+            Thread.Sleep(400)
+            Application.DoEvents()
+            i = i + 1
+
+        Loop Until i > 20
+
+
+        ' Below 100 the gauge sees almost no current and gets its own code. Execution then falls
+        ' through, so a second mode letter and the measure code are also appended.
+        If Math.Abs(Val("&h" & ReadSMBusWord(10, True))) < 100 Then
+
+            sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+            If CH Then
+                sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.CH100))
+            End If
+            If Not CH Then
+                sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.DISCH100))
+            End If
+
+        ElseIf (Not CH And CalibDisChargeCurrent) And Math.Abs(Math.Abs(Val("&h" & ReadSMBusWord(10, True))) - SetCurr) <= Ivalue Then
+
+            Dim retCurrent As UInt16
+
+            retCurrent = CalibCurrentBQ2084(Math.Abs(MaxCurr - MinCurr) / 2)
+
+            If retCurrent = 0 Then
+                If Not Set821Mos(Mos.DisChargeMosOff) Then
+
+                    retCurCriter = Set821Mos(Mos.DisChargeMosOff)
+                End If
+
+                Return True
+            End If
+
+        End If
+        If Not Set821Mos(Mos.DisChargeMosOff) Then
+
+            retCurCriter = Set821Mos(Mos.DisChargeMosOff)
+        End If
+
+        If Not Set821Mos(Mos.ChgMosOff) Then
+
+            retCurCriter = Set821Mos(Mos.ChgMosOff)
+        End If
+
+        sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+        If CH Then
+            sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.CHARGECURRENTMEASURE))
+        End If
+        If Not CH Then
+            sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.DISCHARGECURRENTMEASURE))
+        End If
+
+        Return False
+
+    End Function
+
+
+    ''' <summary>
+    ''' Returns 0 in tolerance, 1 gauge reading unstable, 2 load ADC unstable, 3 EE signature
+    ''' mismatch, 9 still out of tolerance after rewriting the gain.
+    ''' </summary>
+    Public Function CalibVoltageBQ2084(ByVal iCriterion As Integer) As UInt16
+        Dim answerVoltagePackAdc As Integer = 0
+        Dim tmpWorkAnqy As Boolean
+        Dim tmpTemper, tmpVoltage As Integer
+        tmpTemper = ReadSMBusWord(9, False)
+
+        tmpWorkAnqy = Write("CC-60-15-0-0-0", 5)
+        If Respone IsNot Nothing AndAlso Respone.Length > 3 Then
+            answerVoltagePackAdc = Respone(4) * 256 + Respone(3)
+        End If
+        Dim iOK As Integer
+        ' Readings of 1000 or more are used as is. A lower one is re-read up to 8 times until a
+        ' reading is within 5 of the first. If none is, iOK ends at 8 and the method returns 1.
+        If tmpTemper < 1000 Then
+            For iOK = 0 To 7
+                tmpTemper = ReadSMBusWord(9, False)
+
+                If iOK = 0 Then tmpVoltage = tmpTemper
+                If iOK <> 0 AndAlso Math.Abs(tmpTemper - tmpVoltage) <= 5 Then Exit For
+
+            Next iOK
+        Else
+            iOK = 0
+
+        End If
+
+
+        If iOK > 7 Then
+            Return 1
+        End If
+
+        iOK = 0
+        If answerVoltagePackAdc < 1000 Then
+
+            For iOK = 0 To 7
+                tmpWorkAnqy = Write("CC-60-15-0-0-0", 5)
+                If Respone IsNot Nothing AndAlso Respone.Length > 3 Then
+                    answerVoltagePackAdc = Respone(4) * 256 + Respone(3)
+                End If
+                If iOK = 0 Then tmpVoltage = answerVoltagePackAdc
+                If iOK <> 0 AndAlso Math.Abs(answerVoltagePackAdc - tmpVoltage) <= 5 Then Exit For
+
+            Next iOK
+        Else
+            iOK = 0
+
+
+        End If
+
+
+        If iOK > 7 Then : Return 2 : End If
+        If Math.Abs(answerVoltagePackAdc - tmpTemper) <= iCriterion Then
+            Return 0
+        End If
+
+
+        Dim ii As Integer
+        Dim eeArray As String()
+        Dim tmpBoolAnqy As Boolean
+        Dim gain18HighByte As Integer = 0
+        Dim j As Integer = 0
+
+        Do
+            eeArray = Read16BEE(108, 15)
+            tmpBoolAnqy = True
+            For ii = 0 To 15
+                ' An EE entry of "*" matches any byte. Otherwise all 16 bytes must equal
+                ' EE(192..207) before the gain is trusted. Four reads are tried.
+                If EE(192 + ii) <> "*" AndAlso eeArray(ii) <> EE(192 + ii) Then
+                    tmpBoolAnqy = False
+                    Exit For
+                End If
+            Next ii
+            If tmpBoolAnqy Then
+                ' Voltage gain is bytes 9 (high) and 10 (low).
+                gain18HighByte = eeArray(9) * 256 + eeArray(10)
+                Exit Do
+            End If
+            j = j + 1
+        Loop Until j > 3
+        If Not tmpBoolAnqy Then
+            Return 3
+        End If
+        ' New gain = old gain scaled by load/gauge. Load 8400, gauge 8000 and old gain 20000 give
+        ' 21000 = &H5208, so 0x52 goes to 201 and 0x08 to 202.
+        gain18HighByte = Int(answerVoltagePackAdc / tmpTemper * gain18HighByte)
+
+        ' Each byte is written twice.
+        tmpBoolAnqy = WriteLowByte50(201, gain18HighByte \ 256, 5)
+        tmpBoolAnqy = WriteLowByte50(202, gain18HighByte Mod 256, 5)
+        tmpBoolAnqy = WriteLowByte50(201, gain18HighByte \ 256, 5)
+        tmpBoolAnqy = WriteLowByte50(202, gain18HighByte Mod 256, 5)
+
+        RefishBQ2084()
+        Thread.Sleep(1000)
+        Application.DoEvents()
+
+
+        Dim i As UInt16 = 0
+        Do
+            tmpTemper = ReadSMBusWord(9, False)
+            tmpWorkAnqy = Write("CC-60-15-0-0-0", 5)
+
+            If Respone IsNot Nothing Then
+                If Respone.Length > 3 Then
+                    answerVoltagePackAdc = Respone(4) * 256 + Respone(3)
+                Else
+                    answerVoltagePackAdc = 0
+                End If
+
+            Else
+                answerVoltagePackAdc = 0
+            End If
+
+            ' Both readings must exceed 1000 to count. The six checks run back to back after a
+            ' single 1 s wait.
+            If answerVoltagePackAdc > 1000 And tmpTemper > 1000 Then
+                If Math.Abs(answerVoltagePackAdc - tmpTemper) <= iCriterion Then
+                    Return 0
+                End If
+            End If
+
+            i = i + 1
+        Loop Until i > 5
+
+
+        Return 9
+
+    End Function
+
+
+    ''' <summary>
+    ''' Return codes match CalibVoltageBQ2084: 0, 1, 2, 3 or 9.
+    ''' </summary>
+    Public Function CalibCurrentBQ2084(ByVal iCriterion As Integer) As UInt16
+        Dim tmpBoolAnqy As Boolean
+        Dim tmp, tmpVoltage As Integer
+        Dim answerValue As Integer = Read821Value(5)
+
+        tmp = ReadSMBusWord(10, False)
+        Dim iOK As Integer = 0
+        tmpVoltage = 0
+        tmpBoolAnqy = True
+        If tmp < 1000 Then
+            For iOK = 0 To 7
+                tmp = ReadSMBusWord(10, False)
+
+                If iOK = 0 Then tmpVoltage = tmp
+                If iOK <> 0 AndAlso Math.Abs(tmp - tmpVoltage) <= 5 Then Exit For
+
+            Next iOK
+        Else
+            iOK = 0
+
+        End If
+
+
+        If iOK > 7 Then
+            Return 1
+        End If
+
+        iOK = 0
+        If answerValue < 1000 Then
+
+            For iOK = 0 To 7
+                answerValue = Read821Value(5)
+                If iOK = 0 Then tmpVoltage = answerValue
+                If iOK <> 0 AndAlso Math.Abs(answerValue - tmpVoltage) <= 5 Then Exit For
+
+            Next iOK
+        Else
+            iOK = 0
+
+
+        End If
+
+
+        If iOK > 7 Then : Return 2 : End If
+        If Math.Abs(answerValue - tmp) <= iCriterion Then
+            Return 0
+        End If
+
+        Dim tmpStringArray As String()
+        Dim gain18AbHighByte As Integer = 0
+        Dim j As Integer = 0
+        Dim k As Integer
+        Do
+            tmpStringArray = Read16BEE(108, 15)
+            tmpBoolAnqy = True
+            For k = 0 To 15
+                If EE(192 + k) <> "*" AndAlso tmpStringArray(k) <> EE(192 + k) Then
+                    tmpBoolAnqy = False
+                    Exit For
+                End If
+            Next k
+            If tmpBoolAnqy Then
+                ' Current gain is bytes 11 (high) and 12 (low).
+                gain18AbHighByte = tmpStringArray(11) * 256 + tmpStringArray(12)
+                Exit Do
+            End If
+            j = j + 1
+        Loop Until j > 3
+        If Not tmpBoolAnqy Then
+            Return 3
+        End If
+
+        ' Same scaling as the voltage gain, using load current over gauge current.
+        gain18AbHighByte = (Int(answerValue / tmp * gain18AbHighByte))
+
+
+
+        tmpBoolAnqy = WriteLowByte50(201, gain18AbHighByte \ 256, 5)
+        tmpBoolAnqy = WriteLowByte50(202, gain18AbHighByte Mod 256, 5)
+
+        tmpBoolAnqy = WriteLowByte50(201, gain18AbHighByte \ 256, 5)
+        tmpBoolAnqy = WriteLowByte50(202, gain18AbHighByte Mod 256, 5)
+
+        RefishBQ2084()
+        Thread.Sleep(1000)
+        Application.DoEvents()
+
+        Dim j1 As UInt16 = 0
+        Do
+            tmp = ReadSMBusWord(9, False)
+
+
+            answerValue = Read821Value(5)
+
+
+            If answerValue > 1000 And tmp > 1000 Then
+                If Math.Abs(answerValue - tmp) <= iCriterion Then
+                    Return 0
+
+                End If
+            End If
+            j1 = j1 + 1
+        Loop Until j1 > 5
+
+        Return 9
+
+
+    End Function
+
+
+End Class
