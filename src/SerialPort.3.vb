@@ -452,7 +452,7 @@ Partial Public Class SerialPort
                 NowBl = False
                 NowIC = 0
                 NowByte = 25
-                GetFlagS(DataGridView4, 19, SubReadPack)
+                GetFlagS(DataGridView4, 24, SubReadPack)
             Case 25     'Relative State of Charge
                 SubReadPack = ReadSMBusWord(24, False)
                 GetFlagS(DataGridView4, 25, SubReadPack)

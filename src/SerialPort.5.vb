@@ -42,10 +42,10 @@ Partial Public Class SerialPort
 
                 End If
 
-                ' Only readings above 1000 count. Three matches within CurrentCriterion out of at
+                ' Only readings above 1000 count. Three matches within VoltageCriterion out of at
                 ' most six samples are needed.
                 If answerVoltage > 1000 And tmpTemper > 1000 Then
-                    If Math.Abs(answerVoltage) <= Math.Abs(tmpTemper) + CurrentCriterion And Math.Abs(answerVoltage) >= Math.Abs(tmpTemper) - CurrentCriterion Then
+                    If Math.Abs(answerVoltage) <= Math.Abs(tmpTemper) + VoltageCriterion And Math.Abs(answerVoltage) >= Math.Abs(tmpTemper) - VoltageCriterion Then
                         i = i + 1
                         If i >= 3 Then
                             Exit For
@@ -704,8 +704,8 @@ Partial Public Class SerialPort
                 End If
             Next ii
             If tmpBoolAnqy Then
-                ' Voltage gain is bytes 9 (high) and 10 (low).
-                gain18HighByte = eeArray(9) * 256 + eeArray(10)
+                ' Voltage gain is bytes 9 (high) and 10 (low), as hex text.
+                gain18HighByte = Val("&H" & eeArray(9)) * 256 + Val("&H" & eeArray(10))
                 Exit Do
             End If
             j = j + 1
@@ -826,8 +826,8 @@ Partial Public Class SerialPort
                 End If
             Next k
             If tmpBoolAnqy Then
-                ' Current gain is bytes 11 (high) and 12 (low).
-                gain18AbHighByte = tmpStringArray(11) * 256 + tmpStringArray(12)
+                ' Current gain is bytes 11 (high) and 12 (low), as hex text.
+                gain18AbHighByte = Val("&H" & tmpStringArray(11)) * 256 + Val("&H" & tmpStringArray(12))
                 Exit Do
             End If
             j = j + 1

@@ -379,10 +379,9 @@ Partial Public Class SerialPort
     ''' </summary>
     Public Function PFMode() As Boolean
         Dim st As String = Me.ReadSMBusWord(47, True)
-        ' Val without "&H" reads decimal digits only and stops at a letter, so "0C" gives 0.
-        ' Mod 8 >= 4 then tests bit 2 of that value. st must hold at least 4 characters, or
-        ' Substring throws.
-        If Val(st.Substring(2, 2)) Mod 8 >= 4 Then
+        ' The low byte's hex text is read as hex, so "0C" gives 12. Mod 8 >= 4 then tests bit 2
+        ' of that value. st must hold at least 4 characters, or Substring throws.
+        If Val("&H" & st.Substring(2, 2)) Mod 8 >= 4 Then
             Return True
         Else
             Return False

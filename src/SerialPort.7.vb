@@ -37,6 +37,10 @@ Partial Public Class SerialPort
 
 #Region "設定委派事件"
 
+    Public Delegate Sub ErrorEventHandler(ByVal e As Message)
+    Public Delegate Sub DataResponeEventHandler(ByVal D As Byte())
+    Public Delegate Sub DataSendEventHandler(ByVal buf As Byte())
+
     ''' <summary>
     ''' Busy-waits for sTime milliseconds of timeGetTime while pumping UI messages.
     ''' </summary>
@@ -58,8 +62,8 @@ Partial Public Class SerialPort
                            where As String,
                            ByVal message As String,
                            Optional ByVal close As Boolean = False)
-        Dim e As New Message With {.Number = Err.Number,
-                                   .Where = "检测讯息回传的时候",
+        Dim e As New Message With {.Number = num,
+                                   .Where = where,
                                    .b = message,
                                    .End = close}
         RaiseEvent [Error](e)

@@ -396,7 +396,7 @@ Dis0:
                         ret = InStr(Varss, "OVER DISCHARGE2")
                         If ret Then
                             ret = InStr(Varss, "*")
-                            If ret Then TV.OCP = True
+                            If ret Then TV.OCP22 = True
                             TV.OCP_MinCurr22 = Val(Mid(Varss, 82, 6))
                             TV.OCP_MaxCurr22 = Val(Mid(Varss, 88, 5))
                             ''OCP
