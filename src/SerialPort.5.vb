@@ -841,11 +841,12 @@ Partial Public Class SerialPort
 
 
 
-        tmpBoolAnqy = WriteLowByte50(201, gain18AbHighByte \ 256, 5)
-        tmpBoolAnqy = WriteLowByte50(202, gain18AbHighByte Mod 256, 5)
+        ' The current gain goes back where it was read, image bytes 203 and 204.
+        tmpBoolAnqy = WriteLowByte50(203, gain18AbHighByte \ 256, 5)
+        tmpBoolAnqy = WriteLowByte50(204, gain18AbHighByte Mod 256, 5)
 
-        tmpBoolAnqy = WriteLowByte50(201, gain18AbHighByte \ 256, 5)
-        tmpBoolAnqy = WriteLowByte50(202, gain18AbHighByte Mod 256, 5)
+        tmpBoolAnqy = WriteLowByte50(203, gain18AbHighByte \ 256, 5)
+        tmpBoolAnqy = WriteLowByte50(204, gain18AbHighByte Mod 256, 5)
 
         RefishBQ2084()
         Thread.Sleep(1000)
@@ -853,7 +854,7 @@ Partial Public Class SerialPort
 
         Dim j1 As UInt16 = 0
         Do
-            tmp = ReadSMBusWord(9, False)
+            tmp = ReadSMBusWord(10, False)
 
 
             answerValue = Read821Value(5)

@@ -40,9 +40,9 @@ Partial Public Class SerialPort
                 cmd(i + 3) = Val("&H" & ReadEEData((Add - 96) * 16 + i))
             End If
         Next
-        If Not Me.Write(cmd, 5) Then
-            If Not Me.Write(cmd, 5) Then
-                If Not Me.Write(cmd, 5) Then
+        If Not Me.Write(cmd, 5) = Buffer.Ined Then
+            If Not Me.Write(cmd, 5) = Buffer.Ined Then
+                If Not Me.Write(cmd, 5) = Buffer.Ined Then
                     Return 2
                 Else
                     Return 1
@@ -74,9 +74,9 @@ Partial Public Class SerialPort
             End If
         Next
         Dim st As String
-        If Not Me.Write(cmd, 5) Then
-            If Not Me.Write(cmd, 5) Then
-                If Not Me.Write(cmd, 5) Then
+        If Not Me.Write(cmd, 5) = Buffer.Ined Then
+            If Not Me.Write(cmd, 5) = Buffer.Ined Then
+                If Not Me.Write(cmd, 5) = Buffer.Ined Then
                     ' Status word 47 is read on every path and its value is discarded.
                     st = ReadSMBusWord(47, False)
                     Return 2

@@ -13,7 +13,7 @@ Partial Public Class SerialPort
             right = InStr(Strss, "~") + 1
             length = Strss.Length
             If left Then
-                Return Mid(Strss, left, length - right + 1)
+                Return Mid(Strss, left, right - left - 1)
             Else
                 Return Nothing
             End If
