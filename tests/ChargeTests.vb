@@ -2,14 +2,10 @@
 ' temperature steps (JOBS.md 6, 7, 13 and 14).
 <Collection("board")>
 Public Class ChargeTests
-
-    Private ReadOnly Board As Board
-    Private ReadOnly Port As SerialPort
-    Private ReadOnly Box As New TextBox
+    Inherits BoardTests
 
     Public Sub New(ByVal board As Board)
-        Me.Board = board
-        Port = board.Fresh()
+        MyBase.New(board)
     End Sub
 
     <Fact>

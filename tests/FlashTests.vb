@@ -2,13 +2,10 @@
 ' 12 and 15).
 <Collection("board")>
 Public Class FlashTests
-
-    Private ReadOnly Board As Board
-    Private ReadOnly Port As SerialPort
+    Inherits BoardTests
 
     Public Sub New(ByVal board As Board)
-        Me.Board = board
-        Port = board.Fresh()
+        MyBase.New(board)
     End Sub
 
     ' Row r is read (column 3), switched on (11), with an exact value or low and high limits and

@@ -1,13 +1,10 @@
 ' Connecting to the fixture, sending commands and SMBus access to the gauge (JOBS.md 1 to 3).
 <Collection("board")>
 Public Class LinkTests
-
-    Private ReadOnly Board As Board
-    Private ReadOnly Port As SerialPort
+    Inherits BoardTests
 
     Public Sub New(ByVal board As Board)
-        Me.Board = board
-        Port = board.Fresh()
+        MyBase.New(board)
     End Sub
 
     <Fact>

@@ -2,14 +2,10 @@
 ' check (JOBS.md 4, 5, 8 and 16).
 <Collection("board")>
 Public Class MeasureTests
-
-    Private ReadOnly Board As Board
-    Private ReadOnly Port As SerialPort
-    Private ReadOnly Box As New TextBox
+    Inherits BoardTests
 
     Public Sub New(ByVal board As Board)
-        Me.Board = board
-        Port = board.Fresh()
+        MyBase.New(board)
         Port.ATMin = 9000
         Port.ATMax = 11000
     End Sub

@@ -80,6 +80,20 @@ Public Class Board
 
 End Class
 
+' A test class of the board's jobs: each test starts from the settings' pack.
+Public MustInherit Class BoardTests
+
+    Protected ReadOnly Board As Board
+    Protected ReadOnly Port As SerialPort
+    Protected ReadOnly Box As New TextBox
+
+    Protected Sub New(ByVal board As Board)
+        Me.Board = board
+        Port = board.Fresh()
+    End Sub
+
+End Class
+
 <CollectionDefinition("board")>
 Public Class BoardCollection
     Implements ICollectionFixture(Of Board)
