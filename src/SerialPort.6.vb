@@ -268,7 +268,7 @@ Partial Public Class SerialPort
         If ListBox2 IsNot Nothing Then ListBox2.Items.Clear()
         ' For ILen = 200 this reads rows &H60 to &H6C (200 \ 16 = 12). The last row reads 200
         ' Mod 16 = 8 bytes, so Ilen is 7.
-        For i = &H60 To (ILen \ 16) + &H60
+        For i = &H60 To (ILen - 1) \ 16 + &H60
             ei = 0
             ' Row &H6D always uses the default 16-byte length, even when it is the last row.
             If ((i = &H6D)) Then
@@ -327,7 +327,7 @@ Partial Public Class SerialPort
         If Listbox2 IsNot Nothing Then Listbox2.Items.Clear()
         ' Rows start at &H58 with 64 bytes each. For ILen = 100 this reads &H58 fully and &H59
         ' for 36 bytes.
-        For i = &H58 To (ILen \ 64) + &H58
+        For i = &H58 To (ILen - 1) \ 64 + &H58
             ei = 0
 
 

@@ -95,6 +95,15 @@ Public Class FlashTests
     End Sub
 
     <Fact>
+    Public Sub AnImageOfWholeRowsIsComparedToItsEnd()
+        Board.Image(256)
+        Assert.True(Port.Complied16BEE(256))
+        Assert.True(Port.Complied64BEE(Port.EE, 256))
+        Assert.Equal("", Port.ErrCode.ToString)
+        Assert.Equal(256, Port.ReadEEData.Count)
+    End Sub
+
+    <Fact>
     Public Sub ImageWrittenBackComparesEqualIn64ByteRows()
         Dim image As Byte() = Board.Image(490)
         Board.Fixture.Image(300) = 0
