@@ -3,10 +3,6 @@
 ' COM-style name in the working folder, which the library opens by name. It answers from its
 ' state, and writes change that state; a command it does not know gets no reply. As a program:
 ' Fixture.exe [COM name] [settings file], until it is stopped.
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Text
-Imports System.Threading
 
 Public Class Fixture
     Implements IDisposable

@@ -3,10 +3,6 @@
 ' raises it), opening a port without modem lines (a pseudo-terminal fails in SetSignal), ports
 ' that one SerialPort holds at a time, and COM names from GetPortNames (here the COM links in the
 ' working folder). Patched at run time with Lib.Harmony; call Apply once at the start.
-Imports System.IO.Ports
-Imports System.Reflection
-Imports System.Threading
-Imports HarmonyLib
 
 Public NotInheritable Class MonoSerialPort
 

@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Text
-
 ' The jobs that need no fixture: fault codes, .mic packing, the fixture usage counter, the
 ' comparison file, the helpers and the trial check.
 Public Class OfflineTests

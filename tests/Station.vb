@@ -1,5 +1,3 @@
-Imports System.Threading
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ' What a station program does around the library in these tests: answers the operator's message
