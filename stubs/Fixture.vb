@@ -25,7 +25,6 @@ Public Class Fixture
     Public ReadOnly BoardEE As New Dictionary(Of Integer, Integer)
     Public FW As String = ""
 
-    Private ReadOnly Listener As TcpListener
     Private ReadOnly Socat As Process
     Private ReadOnly Client As Socket
     Private ClassSelected As Integer = -1
@@ -33,11 +32,11 @@ Public Class Fixture
     Public Sub New(ByVal ComName As String, Optional ByVal Settings As String = Nothing)
         If Settings IsNot Nothing Then Load(Settings)
         IO.File.Delete(ComName)
-        Listener = New TcpListener(IPAddress.Loopback, 0)
-        Listener.Start()
-        Socat = Process.Start(New ProcessStartInfo("socat", String.Format("pty,link={0},raw,echo=0 tcp:127.0.0.1:{1}", ComName, CType(Listener.LocalEndpoint, IPEndPoint).Port)) With {.UseShellExecute = False})
-        Client = Listener.AcceptSocket()
-        Listener.Stop()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Socat = Process.Start(New ProcessStartInfo("socat", String.Format("pty,link={0},raw,echo=0 tcp:127.0.0.1:{1}", ComName, CType(listener.LocalEndpoint, IPEndPoint).Port)) With {.UseShellExecute = False})
+        Client = listener.AcceptSocket()
+        listener.Stop()
         Do Until IO.File.Exists(ComName)
             Thread.Sleep(20)
         Loop
