@@ -166,7 +166,7 @@ Public Class ErrCode
                 Return "不良代碼:8402;" + vbCrLf + "不良原因: EE測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認821精度,3-確認校正SAMPLE精度,4-校正維修好重新測試"
 
             Case TestItem.ATMEASURE
-                Return "不良代碼:8112;" + vbCrLf + "不良原因: AT測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-查看溫度計溫度和比對溫度差異范圍,2-確認電池AT未短路或空焊,3-確認Sample電池的溫度是否正常,4-確認此項目未測試內容"
+                Return "不良代碼:8412;" + vbCrLf + "不良原因: AT測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-查看溫度計溫度和比對溫度差異范圍,2-確認電池AT未短路或空焊,3-確認Sample電池的溫度是否正常,4-確認此項目未測試內容"
 
             Case TestItem.IDMEASURE
                 Return "不良代碼:8411;" + vbCrLf + "不良原因: ID測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因,4-確認此項目未測試內容"
@@ -184,10 +184,10 @@ Public Class ErrCode
                 Return "不良代碼:8408;" + vbCrLf + "不良原因: 充电时RC未上升測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
 
             Case TestItem.CH100
-                Return "不良代碼:8410;" + vbCrLf + "不良原因: 充电电流<100 測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
+                Return "不良代碼:8436;" + vbCrLf + "不良原因: 充电电流<100 測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
 
             Case TestItem.DISCH100
-                Return "不良代碼:8410;" + vbCrLf + "不良原因: 放电电流<100 測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
+                Return "不良代碼:8435;" + vbCrLf + "不良原因: 放电电流<100 測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
 
             Case TestItem.DataClock
                 Return "不良代碼:8423;" + vbCrLf + "不良原因: DataClock 測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
@@ -196,10 +196,10 @@ Public Class ErrCode
                 Return "不良代碼:8416;" + vbCrLf + "不良原因: OCCP  測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
 
             Case TestItem.OCP1
-                Return "不良代碼:8416;" + vbCrLf + "不良原因: OCP一段保护失效  測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
+                Return "不良代碼:8439;" + vbCrLf + "不良原因: OCP一段保护失效  測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
 
             Case TestItem.OCP2
-                Return "不良代碼:8416;" + vbCrLf + "不良原因: OCP二段保护失效  測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
+                Return "不良代碼:8417;" + vbCrLf + "不良原因: OCP二段保护失效  測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
 
         End Select
 

@@ -5,13 +5,14 @@ Public Class OfflineTests
     Private ReadOnly Station As New SerialPort(0)
 
     <Fact>
-    Public Sub ErrCodeGivesTheShortCodeAndTheMessageOfEachRange()
+    Public Sub ErrCodeGivesEachItemItsRangesCodeInTheShortCodeAndTheMessage()
         Dim codes As New ErrCode
-        Assert.Equal("8109,", codes.GetTestErrCode(ErrCode.TestItem.Temperature))
-        Assert.Equal("8487,", codes.GetTestErrCode(ErrCode.TestItem.EE))
-        Assert.Equal("8431,", codes.GetTestErrCode(ErrCode.TestItem.AT10))
+        For Each item As ErrCode.TestItem In [Enum].GetValues(GetType(ErrCode.TestItem))
+            Dim code As Integer = If(item < 400, 8100, 8000) + item
+            Assert.Equal(code & ",", codes.GetTestErrCode(item))
+            Assert.StartsWith("不良代碼:" & code & ";", codes.GetClearErrCodeMode(item))
+        Next
         Assert.StartsWith("不良代碼:8109;" & vbCrLf & "不良原因: Temperature", codes.GetClearErrCodeMode(ErrCode.TestItem.Temperature))
-        Assert.StartsWith("不良代碼:8408;", codes.GetClearErrCodeMode(ErrCode.TestItem.CHRC))
         Assert.Equal("8412,", Station.ErrCodeString.GetTestErrCode(ErrCode.TestItem.ATMEASURE))
     End Sub
 
