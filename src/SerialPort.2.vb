@@ -42,8 +42,9 @@ Partial Public Class SerialPort
                     Exit For
                 Else
                     boolReturn = False
-                    ' The item code is added only on the third try, so one bad part is not
-                    ' recorded three times.
+                    ' The mode letter and the item code are added only on the third try, so
+                    ' one bad part is not recorded three times.
+                    If kt >= 2 Then sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                     If kt >= 2 Then sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.ATMEASURE)) '測試AT值失敗
                 End If
 
@@ -51,19 +52,19 @@ Partial Public Class SerialPort
                     boolReturn = False
                     ' The prefix letter comes from FormAtMode: Final F, Middle M, Sorting S,
                     ' anything else Q.
-                    sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                    If kt >= 2 Then sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                     If kt >= 2 Then sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.AT10)) '有效數字小于10
                 End If
 
                 If Val(atnow) > 65535 Then
                     boolReturn = False
-                    sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                    If kt >= 2 Then sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                     If kt >= 2 Then sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.AT65535)) '有效數字要小于65535
                 End If
 
             Else
                 boolReturn = False
-                sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                If kt >= 2 Then sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                 If kt >= 2 Then sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.ATMEASURE)) '測試AT值失敗
             End If
 
@@ -102,24 +103,25 @@ Partial Public Class SerialPort
                         Exit For
                     Else
                         booleanReturn = False
+                        If kt >= 2 Then sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                         If kt >= 2 Then sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.ATMEASURE)) '測試AT值失敗
                     End If
 
                     If Val(atnow) < 10 Then
                         booleanReturn = False
-                        sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                        If kt >= 2 Then sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                         If kt >= 2 Then sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.AT10)) '有效數字小于10
                     End If
 
                     If Val(atnow) > 65535 Then
                         booleanReturn = False
-                        sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                        If kt >= 2 Then sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                         If kt >= 2 Then sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.AT65535)) '有效數字要小于65535
                     End If
 
                 Else
                     booleanReturn = False
-                    sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
+                    If kt >= 2 Then sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                     If kt >= 2 Then sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.ATMEASURE)) '測試AT值失敗
                 End If
                 If Not booleanReturn Then '如果無間題則退出回圈

@@ -26,8 +26,25 @@ Public Class MeasureTests
     Public Sub ATOutOfItsWindowFailsWithItsCode()
         Board.Fixture.Readings(&H10) = New List(Of Integer) From {5000}
         Assert.False(Port.TestAT(Box))
-        Assert.Equal("8412,", Port.ErrCode.ToString)
+        Assert.Equal("F8412,", Port.ErrCode.ToString)
         Assert.False(Port.ATIDOCV(True, True, True, 50, 4000, 2000))
+        Assert.Equal("F8412,F8412,", Port.ErrCode.ToString)
+    End Sub
+
+    <Fact>
+    Public Sub AnUnansweredOrTooLowATGetsOneLetterForEachCode()
+        Board.Fixture.Readings.Remove(&H10)
+        Port.MaxTime = 300
+        Port.FormAtMode = SerialPort.Mode.Middle
+        Assert.False(Port.TestAT(Box))
+        Assert.False(Port.ATIDOCV(True, True, True, 50, 4000, 2000))
+        Assert.Equal("M8412,M8412,", Port.ErrCode.ToString)
+        Board.Fixture.Readings(&H10) = New List(Of Integer) From {3}
+        Port.ErrCode = New Text.StringBuilder
+        Port.FormAtMode = SerialPort.Mode.Sorting
+        Assert.False(Port.TestAT(Box))
+        Assert.False(Port.ATIDOCV(True, True, True, 50, 4000, 2000))
+        Assert.Equal("S8412,S8431,S8412,S8431,", Port.ErrCode.ToString)
     End Sub
 
     <Fact>
