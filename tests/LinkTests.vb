@@ -67,7 +67,8 @@ Public Class LinkTests
         Port.MaxTime = 300
         Dim watch As Stopwatch = Stopwatch.StartNew
         Assert.Equal(SerialPort.Buffer.TimeOut, Port.Write("CC-60-99-0-0-0", 5))
-        Assert.True(watch.ElapsedMilliseconds >= 300)
+        ' The wait counts whole milliseconds of another clock than the Stopwatch's: 1 ms is allowed.
+        Assert.True(watch.ElapsedMilliseconds >= 299)
         Assert.Equal(SerialPort.Buffer.Ined, Port.Write("CC-60-15-0-0-0", 5))
         Assert.Null(Port.ReadSMBusWord(&H44))
     End Sub

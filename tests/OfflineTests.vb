@@ -111,7 +111,8 @@ Public Class OfflineTests
         Assert.Equal("3.0", Station.StrLeft("[3.0~4.25]"))
         Dim watch As Stopwatch = Stopwatch.StartNew
         Station.Delay(200)
-        Assert.True(watch.ElapsedMilliseconds >= 200)
+        ' Delay counts whole milliseconds of another clock than the Stopwatch's: 1 ms is allowed.
+        Assert.True(watch.ElapsedMilliseconds >= 199)
     End Sub
 
     Private Shared Sub TrialRecord(ByVal name As String, ByVal started As Date, ByVal user As String)
