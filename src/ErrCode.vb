@@ -115,9 +115,9 @@ Public Class ErrCode
             Case TestItem.AbsoluteStateOfCharge
                 Return "不良代碼:8115;" + vbCrLf + "不良原因: Absolute State Of Charge測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
             Case TestItem.RemainingCapacity
-                Return "不良代碼:8116;" + vbCrLf + "不良原因: Relative State Of Charge測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-排出本身不良并查詢過站記錄和上機記錄,3-確認Learning成功"
+                Return "不良代碼:8116;" + vbCrLf + "不良原因: Remaining Capacity測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-排出本身不良并查詢過站記錄和上機記錄,3-確認Learning成功"
             Case TestItem.FullChargeCapacity
-                Return "不良代碼:8117;" + vbCrLf + "不良原因: Relative State Of Charge測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-排出本身不良并查詢過站記錄和上機記錄,3-確認Learning成功"
+                Return "不良代碼:8117;" + vbCrLf + "不良原因: Full Charge Capacity測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-排出本身不良并查詢過站記錄和上機記錄,3-確認Learning成功"
             Case TestItem.RunTimeToEmpty
                 Return "不良代碼:8118;" + vbCrLf + "不良原因: Run Time To Empty測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
             Case TestItem.AverageTimeToEmpty
@@ -127,11 +127,11 @@ Public Class ErrCode
             Case TestItem.ChargingCurrent
                 Return "不良代碼:8121;" + vbCrLf + "不良原因: Charging Current測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因,4-確認此電池是否含有CH MOS 如果有請確認有開Mos動作"
             Case TestItem.ChargingVoltage
-                Return "不良代碼:8122;" + vbCrLf + "不良原因: Charging Current測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因,4-確認此電池是否含有CH MOS 如果有請確認有開Mos動作"
+                Return "不良代碼:8122;" + vbCrLf + "不良原因: Charging Voltage測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因,4-確認此電池是否含有CH MOS 如果有請確認有開Mos動作"
             Case TestItem.BatteryStatus
                 Return "不良代碼:8123;" + vbCrLf + "不良原因: Battery Status測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-檢查Pack狀態是否正常(EX:PF,SEAL,VDQ...),4-使用排除法查詢錯誤原因"
             Case TestItem.CycleCount
-                Return "不良代碼:8124;" + vbCrLf + "不良原因: Relative State Of Charge測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-排出本身不良并查詢過站記錄和上機記錄,3-確認Learning成功"
+                Return "不良代碼:8124;" + vbCrLf + "不良原因: Cycle Count測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-排出本身不良并查詢過站記錄和上機記錄,3-確認Learning成功"
             Case TestItem.ManufacturerData
                 Return "不良代碼:8125;" + vbCrLf + "不良原因: Manufacturer Data測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-確認電腦未中時間病毒,4-使用排除法查詢錯誤原因"
             Case TestItem.PackStatus
@@ -154,16 +154,16 @@ Public Class ErrCode
             Case TestItem.AT65535
                 Return "不良代碼:8432;" + vbCrLf + "不良原因: AT測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
             Case TestItem.ID65535
-                Return "不良代碼:8430;" + vbCrLf + "不良原因: AT>=65535測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-查看溫度計溫度和比對溫度差異范圍,2-確認電池AT未短路或空焊,3-確認Sample電池的溫度是否正常"
+                Return "不良代碼:8430;" + vbCrLf + "不良原因: ID>=65535測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"
 
             Case TestItem.EE
                 Return "不良代碼:8487;" + vbCrLf + "不良原因: EE測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-查詢錯誤欄位是否為變動值,4-使用排除法查詢錯誤原因"
 
             Case TestItem.DISCHARGECURRENTMEASURE
-                Return "不良代碼:8401;" + vbCrLf + "不良原因: EE測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認821精度,3-確認校正SAMPLE精度,4-校正維修好重新測試"
+                Return "不良代碼:8401;" + vbCrLf + "不良原因: Discharge Current Measure測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認821精度,3-確認校正SAMPLE精度,4-校正維修好重新測試"
 
             Case TestItem.CHARGECURRENTMEASURE
-                Return "不良代碼:8402;" + vbCrLf + "不良原因: EE測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認821精度,3-確認校正SAMPLE精度,4-校正維修好重新測試"
+                Return "不良代碼:8402;" + vbCrLf + "不良原因: Charge Current Measure測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認821精度,3-確認校正SAMPLE精度,4-校正維修好重新測試"
 
             Case TestItem.ATMEASURE
                 Return "不良代碼:8412;" + vbCrLf + "不良原因: AT測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-查看溫度計溫度和比對溫度差異范圍,2-確認電池AT未短路或空焊,3-確認Sample電池的溫度是否正常,4-確認此項目未測試內容"
@@ -175,10 +175,10 @@ Public Class ErrCode
                 Return "不良代碼:8414;" + vbCrLf + "不良原因: IR測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因,4-確認此項目未測試內容"
 
             Case TestItem.VOLTAGETOLERANCE
-                Return "不良代碼:8404;" + vbCrLf + "不良原因: ID測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因,4-校正維修好重新測試"
+                Return "不良代碼:8404;" + vbCrLf + "不良原因: Voltage Tolerance測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因,4-校正維修好重新測試"
 
             Case TestItem.Vcell
-                Return "不良代碼:8410;" + vbCrLf + "不良原因: ID測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因,4-校正維修好重新測試"
+                Return "不良代碼:8410;" + vbCrLf + "不良原因: Vcell測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因,4-校正維修好重新測試"
 
             Case TestItem.CHRC
                 Return "不良代碼:8408;" + vbCrLf + "不良原因: 充电时RC未上升測試項目的參數不良;" + vbCrLf + "解決對策:" + vbCrLf + "       1-檢查比對檔參數是否正確,2-確認FW的正確性,3-使用排除法查詢錯誤原因"

@@ -13,6 +13,7 @@ Public Class OfflineTests
             Assert.StartsWith("不良代碼:" & code & ";", codes.GetClearErrCodeMode(item))
         Next
         Assert.StartsWith("不良代碼:8109;" & vbCrLf & "不良原因: Temperature", codes.GetClearErrCodeMode(ErrCode.TestItem.Temperature))
+        Assert.StartsWith("不良代碼:8430;" & vbCrLf & "不良原因: ID", codes.GetClearErrCodeMode(ErrCode.TestItem.ID65535))
         Assert.Equal("8412,", Station.ErrCodeString.GetTestErrCode(ErrCode.TestItem.ATMEASURE))
     End Sub
 
