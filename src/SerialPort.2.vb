@@ -249,7 +249,7 @@ Partial Public Class SerialPort
 
         ' Reply bytes from index 4 onward are read as single characters, and the text only has to
         ' contain FW.
-        If Write("CC-60-0-0-0-0", 10) Then '檢測軟件版本
+        If Write("CC-60-0-0-0-0", 10) = Buffer.Ined Then '檢測軟件版本
             Dim A() As Byte = Respone
             Dim B As String
             ' A missing reply, or one of four bytes or fewer, fails without comparing.
@@ -327,18 +327,21 @@ Partial Public Class SerialPort
 
     Public Function Write2A2B() As Boolean
         Dim kt As UShort = 0
+        Dim Bl42, Bl43 As Boolean
         Do
             Thread.Sleep(50)
             Application.DoEvents()
             kt = kt + 1
-        Loop Until WriteLowByte50(42, Val("&h" & EE(42)), 5) Or kt >= 3
+            Bl42 = WriteLowByte50(42, Val("&h" & EE(42)), 5)
+        Loop Until Bl42 Or kt >= 3
         kt = 0
         Do
             Thread.Sleep(50)
             Application.DoEvents()
             kt = kt + 1
-        Loop Until WriteLowByte50(43, Val("&h" & EE(43)), 5) Or kt >= 3
-        Return True
+            Bl43 = WriteLowByte50(43, Val("&h" & EE(43)), 5)
+        Loop Until Bl43 Or kt >= 3
+        Return Bl42 And Bl43
     End Function
 
     Public Function Final8109(ByVal OldTemp As Double) As Integer

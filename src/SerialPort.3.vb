@@ -541,9 +541,9 @@ Partial Public Class SerialPort
                     NB(3) = SubReadPack
 
                     ' Ascending exchange sort over NB(0) to NB(n), where n is 1 up to 6000, 2 up
-                    ' to 10000 and 3 up to 14000. Entries beyond n keep their place.
-                    For ipk As Integer = 0 To IIf((Val(DataGridView4.Item(4, 21).Value) > 0 And Val(DataGridView4.Item(4, 21).Value) <= 6000), 1, IIf((Val(DataGridView4.Item(4, 21).Value) > 6000 And Val(DataGridView4.Item(4, 21).Value) <= 10000), 2, IIf((Val(DataGridView4.Item(4, 21).Value) > 10000 And Val(DataGridView4.Item(4, 21).Value) <= 14000), 3, 4)))
-                        For ip1 As Integer = ipk + 1 To IIf((Val(DataGridView4.Item(4, 21).Value) > 0 And Val(DataGridView4.Item(4, 21).Value) <= 6000), 1, IIf((Val(DataGridView4.Item(4, 21).Value) > 6000 And Val(DataGridView4.Item(4, 21).Value) <= 10000), 2, IIf((Val(DataGridView4.Item(4, 21).Value) > 10000 And Val(DataGridView4.Item(4, 21).Value) <= 14000), 3, 4)))
+                    ' to 10000 and 3 above. Entries beyond n keep their place.
+                    For ipk As Integer = 0 To IIf((Val(DataGridView4.Item(4, 21).Value) > 0 And Val(DataGridView4.Item(4, 21).Value) <= 6000), 1, IIf((Val(DataGridView4.Item(4, 21).Value) > 6000 And Val(DataGridView4.Item(4, 21).Value) <= 10000), 2, IIf((Val(DataGridView4.Item(4, 21).Value) > 10000 And Val(DataGridView4.Item(4, 21).Value) <= 14000), 3, 3)))
+                        For ip1 As Integer = ipk + 1 To IIf((Val(DataGridView4.Item(4, 21).Value) > 0 And Val(DataGridView4.Item(4, 21).Value) <= 6000), 1, IIf((Val(DataGridView4.Item(4, 21).Value) > 6000 And Val(DataGridView4.Item(4, 21).Value) <= 10000), 2, IIf((Val(DataGridView4.Item(4, 21).Value) > 10000 And Val(DataGridView4.Item(4, 21).Value) <= 14000), 3, 3)))
 
                             If NB(ipk) > NB(ip1) Then
                                 HN = NB(ip1)
@@ -554,10 +554,10 @@ Partial Public Class SerialPort
                         Next ip1
                     Next ipk
 
-                    ' Error 8410 is added when the largest sorted value exceeds NB(1) by 20 or
-                    ' more. Example with cell value 12000: readings 40, 45, 50 and 70 are all
-                    ' sorted, giving 70 - 45 = 25.
-                    If Math.Abs(NB(IIf((Val(DataGridView4.Item(4, 21).Value) > 0 And Val(DataGridView4.Item(4, 21).Value) <= 6000), 1, IIf((Val(DataGridView4.Item(4, 21).Value) > 6000 And Val(DataGridView4.Item(4, 21).Value) <= 10000), 2, IIf((Val(DataGridView4.Item(4, 21).Value) > 10000 And Val(DataGridView4.Item(4, 21).Value) <= 14000), 3, 4)))) - NB(1)) >= 20 Then 'IMax
+                    ' Error 8410 is added when the largest sorted value exceeds the smallest,
+                    ' NB(0), by 20 or more. Example with cell value 12000: readings 40, 45, 50
+                    ' and 70 are all sorted, giving 70 - 40 = 30.
+                    If Math.Abs(NB(IIf((Val(DataGridView4.Item(4, 21).Value) > 0 And Val(DataGridView4.Item(4, 21).Value) <= 6000), 1, IIf((Val(DataGridView4.Item(4, 21).Value) > 6000 And Val(DataGridView4.Item(4, 21).Value) <= 10000), 2, IIf((Val(DataGridView4.Item(4, 21).Value) > 10000 And Val(DataGridView4.Item(4, 21).Value) <= 14000), 3, 3)))) - NB(0)) >= 20 Then 'IMax
                         sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                         sbErrCode.Append("8410,")
                     End If

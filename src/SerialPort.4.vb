@@ -346,7 +346,7 @@ Partial Public Class SerialPort
             ' Pass needs the second hex digit to be "C" and the word to differ from the snapshot.
             ' This must be seen on two attempts, not necessarily consecutive, within five attempts
             ' of about 550 ms each.
-            If Mid(iState, 2, 1) = "C" And iState.ToLower <> CFETState.ToLower Then
+            If Mid(iState, 2, 1) = "C" And LCase(iState) <> LCase(CFETState) Then
                 SBState += 1S
                 ' The exit is tested before the I4 = 4 failure check, so success on the fifth
                 ' attempt still passes.
@@ -501,11 +501,13 @@ Partial Public Class SerialPort
                 End If
             Next
         Next
-        ' A spread equal to Y already fails.
-        If (Math.Abs(V(C) - V(1))) >= Y Then
+        ' The spread is the highest cell less the lowest; a spread equal to Y already fails.
+        If (Math.Abs(V(C) - V(0))) >= Y Then
             sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
             sbErrCode.Append(ErrCodeString.GetTestErrCode(Global.Micro.ErrCode.TestItem.Vcell))
+            Return False
         End If
+        Return True
     End Function
 
     Public Function OnLineFinal(cmd As Byte, ByRef VoBox As TextBox) As Connection

@@ -32,7 +32,7 @@ Partial Public Class SerialPort
                 tmpTemper = ReadSMBusWord(9, False)
 
                 answerVoltage = 0
-                If Write("CC-60-15-0-0-0", 5) Then
+                If Write("CC-60-15-0-0-0", 5) = Buffer.Ined Then
                     If Respone IsNot Nothing AndAlso Respone.Length > 3 Then
 
                         ' The 16-bit value is little-endian: byte 3 is low, byte 4 is high.
@@ -133,7 +133,7 @@ Partial Public Class SerialPort
 
     Public Function Read821Value(ByVal add As Byte) As Integer
 
-        If Write(String.Format("CC-80-{0}-0-00-00", add.ToString("X2")), 5) Then
+        If Write(String.Format("CC-80-{0}-0-00-00", add.ToString("X2")), 5) = Buffer.Ined Then
 
 
             If Respone IsNot Nothing Then
@@ -177,7 +177,7 @@ Partial Public Class SerialPort
 
         End Select
 
-        If Write(CommandString, 5) Then
+        If Write(CommandString, 5) = Buffer.Ined Then
             Return True
         Else : Return False
         End If
@@ -212,15 +212,16 @@ Partial Public Class SerialPort
 #Region "819Command"
     Public Function OCCP8051(ByVal sTime As Byte) As Boolean
 
-        If Write(String.Format("CC-60-1A-{0}-0-0", sTime.ToString("x2")), 5) Then
+        If Write(String.Format("CC-60-1A-{0}-0-0", sTime.ToString("x2")), 5) = Buffer.Ined Then
 
             Dim timeup As Boolean
             Dim answerArray As Byte() = Respone
             timeup = False
-            ' timeup is never set, so the loop ends only when a response echoes command 0x1A in
-            ' byte 2.
+            Dim st As Long = timeGetTime()
+            ' The loop ends when a response echoes command 0x1A in byte 2, or after MaxTime.
             Do
                 answerArray = Respone
+                timeup = timeGetTime() - st > MaxTime
 
                 If answerArray IsNot Nothing Then
                     If answerArray(2) = 26 Then Exit Do
@@ -243,14 +244,16 @@ Partial Public Class SerialPort
 
     Public Function OCP8051(ByVal sTime As Byte) As Boolean
 
-        If Write(String.Format("CC-60-16-{0}-0-0", sTime.ToString("x2")), 5) Then
+        If Write(String.Format("CC-60-16-{0}-0-0", sTime.ToString("x2")), 5) = Buffer.Ined Then
 
             Dim timeup As Boolean
             Dim answerArray As Byte() = Respone
             timeup = False
-            ' The loop ends only when a response echoes command 0x16 in byte 2.
+            Dim st As Long = timeGetTime()
+            ' The loop ends when a response echoes command 0x16 in byte 2, or after MaxTime.
             Do
                 answerArray = Respone
+                timeup = timeGetTime() - st > MaxTime
 
                 If answerArray IsNot Nothing Then
                     If answerArray(2) = 22 Then Exit Do
@@ -377,7 +380,7 @@ Partial Public Class SerialPort
 
         Else
             If Not Set821Mos(Mos.DisChargeMosOn) Then
-                If Not Set821Mos(Mos.DisChargeMosOn) Then Set821Mos(Mos.DisChargeMosOn) : Return False
+                If Not Set821Mos(Mos.DisChargeMosOn) Then Set821Mos(Mos.DisChargeMosOff) : Return False
             End If
         End If
 
@@ -423,14 +426,14 @@ Partial Public Class SerialPort
 
                 CurrBox.Text = CurrentValue
 
-                ' Load correction: outi = reading - 2000, plus 100 when the reading is exactly
+                ' Load correction: outi = reading - SetCurr, plus 100 when the reading is exactly
                 ' 2000 below SetCurr. The new command is SetCurr - outi. With SetCurr 2000 and a
                 ' reading of 2050 the first pass commands 1950. A reading of 0 gives -1900 and
                 ' commands 3900. outi has no initializer, so VB keeps its value from the previous
                 ' pass and the offsets add up across passes.
                 If CurrentValue - SetCurr > 3 Or CurrentValue - SetCurr < -3 Then
                     Dim outi As Double
-                    Dim voltageTmp As Long = CurrentValue - 2000
+                    Dim voltageTmp As Long = CurrentValue - SetCurr
                     If CurrentValue - SetCurr = -2000 Then
                         outi = 100
                     End If
@@ -454,7 +457,7 @@ Partial Public Class SerialPort
         If Not CH And CalibDisChargeCurrent Then
             Select Case bqtype
                 Case 2084
-                    Dim retCurrent As UInt16 = CalibCurrentBQ2084(IIf(SetCurr = 0, Math.Abs(MaxCurr - MinCurr) / 2, SetCurr))
+                    Dim retCurrent As UInt16 = CalibCurrentBQ2084(Math.Abs(MaxCurr - MinCurr) / 2)
                     If retCurrent Then
 
                         sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
@@ -508,9 +511,9 @@ Partial Public Class SerialPort
             ' ms apart.
             If (CurrentValue >= MinCurr And CurrentValue <= MaxCurr) And IIf(CH, i >= 2, True) Then
                 If DisChargeVcell Then
-                    ' Cell count from SetVol: 3001-4999 is 1, 5001-8999 is 2, 9001-13999 is 3, and
-                    ' anything else, including exact boundaries, is 4. 8400 gives 2.
-                    retCurCriter = TvCells(IIf(SetVol > 3000 And SetVol < 5000, 1, IIf(SetVol > 5000 And SetVol < 9000, 2, IIf(SetVol > 9000 And SetVol < 14000, 3, 4))), DischargeVcelltAL, VcellIndex)
+                    ' Cell count from SetVol: 3001-4999 is 1, 5001-8999 is 2, and anything else,
+                    ' including exact boundaries, is 3, the highest TvCells reads. 8400 gives 2.
+                    retCurCriter = TvCells(IIf(SetVol > 3000 And SetVol < 5000, 1, IIf(SetVol > 5000 And SetVol < 9000, 2, IIf(SetVol > 9000 And SetVol < 14000, 3, 3))), DischargeVcelltAL, VcellIndex)
                 End If
 
 

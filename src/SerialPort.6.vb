@@ -134,13 +134,13 @@ Partial Public Class SerialPort
                         If ar.Length + rby >= Ilen + 5 Then
                             Dim d(rby) As Byte
                             Me._SerialPort.Read(d, 0, rby)
-                            ' The tail bytes are copied backwards into the end of a 20-byte
-                            ' buffer, which is 4 header bytes plus 16 data bytes. That matches
-                            ' the default Ilen of 15. d has rby+1 elements, so its last
-                            ' element stays zero and the copy skips it.
-                            ReDim Preserve ar(19)
+                            ' The tail bytes are copied backwards into the end of an Ilen+5
+                            ' byte buffer, which is 4 header bytes plus Ilen+1 data bytes. d
+                            ' has rby+1 elements, so its last element stays zero and the copy
+                            ' skips it.
+                            ReDim Preserve ar(Ilen + 4)
                             For i As Integer = 0 To d.Length - 2
-                                ar(19 - i) = d((d.Length - 2 - i))
+                                ar(Ilen + 4 - i) = d((d.Length - 2 - i))
                             Next
                             For i As Integer = 0 To Ilen
                                 ' If the buffer is too short for any index, the whole row
@@ -443,7 +443,7 @@ Partial Public Class SerialPort
 
     Public Function SealH00062B() As Boolean
         Try
-            If Me.Write("AA-60-00-2B-06-00", 5) Then Return True Else Return False
+            If Me.Write("AA-60-00-2B-06-00", 5) = Buffer.Ined Then Return True Else Return False
         Catch ex As Exception
             CreateError(Err.Number, "Seal00062B", ex.ToString, False)
             Return False
@@ -452,7 +452,7 @@ Partial Public Class SerialPort
 
     Public Function SealH57062B() As Boolean
         Try
-            If Me.Write("AA-60-57-2B-06-00", 5) Then Return True Else Return False
+            If Me.Write("AA-60-57-2B-06-00", 5) = Buffer.Ined Then Return True Else Return False
         Catch ex As Exception
             CreateError(Err.Number, "Seal57062B", ex.ToString, False)
             Return False
@@ -500,21 +500,22 @@ Partial Public Class SerialPort
     Public Function UnSealBQ20891(ByVal Key As Byte) As Boolean
         Try
             Me.Set821Mos(Mos.BIMosOff)
-            If Me.EE.Length < &H146 Then Return False
+            If Me.EE.Length < &H146 Then Me.Set821Mos(Mos.BIMosOn) : Return False
             If Not Me.WriteSMBusWord(Key, Val("&H" & EE(&H146)), Val("&h" & EE(&H145)), 5) Then
                 If Not Me.WriteSMBusWord(Key, Val("&H" & EE(&H146)), Val("&h" & EE(&H145)), 5) Then
                     Me.WriteSMBusWord(Key, Val("&H" & EE(&H146)), Val("&h" & EE(&H145)), 5)
                 End If
             End If
 
-            ' AndAlso stops at the first failed write. The fourth write happens only when
-            ' three in a row succeed.
-            If Me.WriteSMBusWord(Key, Val("&H" & EE(&H144)), Val("&h" & EE(&H143)), 5) AndAlso Me.WriteSMBusWord(Key, Val("&H" & EE(&H144)), Val("&h" & EE(&H143)), 5) AndAlso Me.WriteSMBusWord(Key, Val("&H" & EE(&H144)), Val("&h" & EE(&H143)), 5) Then
+            ' AndAlso stops at the first write that succeeds. The fourth write happens only when
+            ' three in a row fail.
+            If Not Me.WriteSMBusWord(Key, Val("&H" & EE(&H144)), Val("&h" & EE(&H143)), 5) AndAlso Not Me.WriteSMBusWord(Key, Val("&H" & EE(&H144)), Val("&h" & EE(&H143)), 5) AndAlso Not Me.WriteSMBusWord(Key, Val("&H" & EE(&H144)), Val("&h" & EE(&H143)), 5) Then
                 Me.WriteSMBusWord(Key, Val("&H" & EE(&H144)), Val("&h" & EE(&H143)), 5)
             End If
             Me.Set821Mos(Mos.BIMosOn)
             Return True
         Catch ex As Exception
+            Me.Set821Mos(Mos.BIMosOn)
             CreateError(Err.Number, "UnSealBQ20889", ex.ToString, False)
             Return False
         End Try

@@ -12,7 +12,7 @@ Partial Public Class SerialPort
             left = InStr(Strss, "[") + 1
             right = InStr(Strss, "~") + 1
             length = Strss.Length
-            If left Then
+            If left > 1 Then
                 Return Mid(Strss, left, right - left - 1)
             Else
                 Return Nothing
@@ -27,7 +27,7 @@ Partial Public Class SerialPort
             left = InStr(StrT, "[") + 1
             right = InStr(StrT, "~") + 1
             length = StrT.Length
-            If left Then
+            If left > 1 Then
                 Return Mid(StrT, right, length - right)
             Else
                 Return Nothing

@@ -34,6 +34,7 @@ Partial Public Class SerialPort
                 ' EE is rebuilt by appending one slot per entry, so it must start empty here.
                 EE = Nothing
                 TV = Nothing
+                TV.SockState = 2
                 Using SS As New IO.StreamReader(fn, True)
                     ' Peek returns -1 at end of file, which ends the loop.
                     Do While SS.Peek > 0
@@ -306,7 +307,7 @@ Dis0:
                         ret = InStr(Varss, "TEMPVAR")
                         If ret Then
                             ret = InStr(Varss, "*")
-                            TV.TEMPERATURETOLERANCE = True
+                            If ret Then TV.TEMPERATURETOLERANCE = True
                         End If
                         ret = InStr(Varss, "ID MEASURE")
                         If ret Then

@@ -4,7 +4,7 @@ Imports Microsoft.VisualBasic
 
 Partial Public Class SerialPort
 
-    Private Declare Function timeGetTime Lib "winmm.dll" () As Long
+    Private Declare Function timeGetTime Lib "winmm.dll" () As UInteger
 
     Private WithEvents _SerialPort As IO.Ports.SerialPort
     Private _FormAtMode As Mode
@@ -327,10 +327,10 @@ Partial Public Class SerialPort
         Do
             bR = Write(bA, 5)
             Times += 1
-        Loop Until Respone IsNot Nothing Or Times >= 3
+        Loop Until bR = Buffer.Ined Or Times >= 3
 
         Dim b As String = ReadSMBusBlock(&H72, 20, True)
-        Return True
+        Return bR = Buffer.Ined
     End Function
 
     Public Function WaitDataRespone() As Buffer

@@ -27,9 +27,11 @@ Public Class ChargeTests
 
     <Fact>
     Public Sub DischargePassesWithEvenCells()
-        Board.Word(&HA, 65536 - 2000)
-        Assert.True(Port.ChargeOrDischarge(Box, False, 0, 12000, -1900, -2100, True))
-        Assert.Equal(2000, Board.Fixture.Setpoints(&HF))
+        ' The load reads 50 low at first, and is set 50 higher.
+        Board.Fixture.Values(5) = New List(Of Integer) From {2950, 3000}
+        Board.Word(&HA, 65536 - 3000)
+        Assert.True(Port.ChargeOrDischarge(Box, False, 0, 16800, -2900, -3100, True))
+        Assert.Equal(3050, Board.Fixture.Setpoints(&HF))
         Assert.Equal(1, Board.Fixture.Mos(&H17))
         Assert.Equal("", Port.ErrCode.ToString)
     End Sub
@@ -43,10 +45,10 @@ Public Class ChargeTests
 
     <Fact>
     Public Sub CellSpreadIsRecorded()
-        Board.Word(&H3B, 4200)
+        Board.Word(&H3B, 4000)
         Board.Word(&H3A, 4000)
-        Board.Word(&H39, 3900)
-        Board.Word(&H38, 3800)
+        Board.Word(&H39, 4000)
+        Board.Word(&H38, 3000)
         Port.TvCells(3, 20)
         Assert.Equal("F8410,", Port.ErrCode.ToString)
     End Sub
@@ -58,6 +60,10 @@ Public Class ChargeTests
         Assert.Equal(2981, Port.ComplitFormAtCurrentAndVoltageCriterion(True, 2000, 8, True, 10))
         Assert.Equal({Port.TempToAT(28), Port.TempToAT(22)}, {Port.ATMin, Port.ATMax})
         Assert.Equal(1, Board.Fixture.Mos(&H17))
+        ' With no voltage reply from the board, the voltage check fails.
+        Board.Fixture.Readings.Remove(&H15)
+        Port.MaxTime = 300
+        Assert.Equal(2, Port.ComplitFormAtCurrentAndVoltageCriterion(False, 2000, 8, True, 10))
     End Sub
 
     ' An image whose row 0x6C (entries 192 to 207) holds the gains: voltage at 201 and 202,
@@ -88,6 +94,14 @@ Public Class ChargeTests
         Assert.Equal(0, Port.CalibCurrentBQ2084(10))
         Assert.Equal(New Byte() {&H52, &H3C}, {Board.Fixture.Image(203), Board.Fixture.Image(204)})
         Assert.Equal(New Byte() {&H4E, &H20}, {Board.Fixture.Image(201), Board.Fixture.Image(202)})
+    End Sub
+
+    <Fact>
+    Public Sub DischargeCalibratesTheCurrentOutsideHalfItsWindow()
+        GainImage()
+        Board.Word(&HA, 1800, 2000, 65536 - 2000)
+        Assert.True(Port.ChargeOrDischarge(Box, False, 2000, 12000, -1900, -2100, CalibDisChargeCurrent:=True))
+        Assert.Equal(New Byte() {&H56, &HCE}, {Board.Fixture.Image(203), Board.Fixture.Image(204)})
     End Sub
 
     <Fact>

@@ -49,6 +49,22 @@ Public Class FlashTests
     End Sub
 
     <Fact>
+    Public Sub ResistanceIsJudgedByTheSpreadOfItsReadings()
+        Dim grid As DataGridView = NewGrid()
+        grid(4, 21).Value = "5000"
+        grid(1, 32).Value = 40
+        grid(1, 33).Value = 70
+        grid(1, 34).Value = 50
+        Board.Word(&H38, 52)
+        Assert.Equal("52", Port.SubReadPack(grid, 35))
+        Assert.Equal("F8410,", Port.ErrCode.ToString)
+        grid(4, 21).Value = "15000"
+        grid(1, 33).Value = 45
+        Port.SubReadPack(grid, 35)
+        Assert.Equal("F8410,", Port.ErrCode.ToString)
+    End Sub
+
+    <Fact>
     Public Sub FailRegisterIsReadAgainUntilAnErrorIsRecorded()
         Assert.True(Port.ReadFailRegister(9, "11000", "12000"))
         Assert.True(Port.ReadFailRegister(9, "11000", "13000", True))
@@ -122,6 +138,7 @@ Public Class FlashTests
         Board.Fixture.Image.Clear()
         Board.Fixture.Image.AddRange(New Byte(489) {})
         Assert.True(Port.WritePFConfig())
+        Assert.False(New SerialPort(0) With {.EE = Port.EE}.WritePFConfig())
         Assert.Equal(image.Skip(272).Take(16), Board.Fixture.Blocks(&H72))
         Assert.True(Port.W_PConfig())
         Assert.True(Port.Write2A2B())
@@ -159,6 +176,8 @@ Public Class FlashTests
         Board.Image(200)
         Assert.False(Port.UnSealBQ2084())
         Assert.False(Port.UnSealBQ20891(&H4D))
+        Assert.Equal(1, f.Mos(&H19))
+        Assert.False(New SerialPort(0).SealH00062B())
     End Sub
 
     <Fact>

@@ -105,9 +105,11 @@ Public Class MeasureTests
         Assert.Equal({&HE8, 3, &HB8, &HB}, {f.BoardEE(&HB2), f.BoardEE(&HB3), f.BoardEE(&HB4), f.BoardEE(&HB5)})
         Port.SetP821EE(False, "1000", "3000")
         Assert.Equal({&HE8, 3, &HB8, &HB}, {f.BoardEE(&HBC), f.BoardEE(&HBD), f.BoardEE(&HBA), f.BoardEE(&HBB)})
+        Assert.Equal(2000, Port.Read821Value(7))
         f.Values.Remove(5)
         Port.MaxTime = 300
         Assert.Equal(0, Port.Read821Value(5))
+        Assert.False(New SerialPort(0).Set821Mos(SerialPort.Mos.ChgMosOn))
     End Sub
 
     <Fact>
@@ -129,6 +131,9 @@ Public Class MeasureTests
     <Fact>
     Public Sub OCPPassesWhenTheProtectionTripsAndTheFetsGoOff()
         Board.Word(&HA, &HEC78, &HEC78, &HEC78, 0)
+        ' The FET state before the check goes unanswered.
+        Board.Fixture.Words.Remove(0)
+        Port.MaxTime = 300
         Assert.True(Port.RunOCP(Box, 9000, 5000, 8000))
         Assert.Equal(1, Board.Fixture.Mos(&H17))
         Assert.Equal("", Port.ErrCode.ToString)
@@ -154,6 +159,13 @@ Public Class MeasureTests
         Assert.True(Port.OCP8051(5))
         Board.Fixture.Protection(&H16) = {1, 0}
         Assert.False(Port.OCP8051(5))
+        ' A board that does not answer fails, whatever an earlier reply said.
+        Board.Fixture.Protection(&H16) = {0, 0}
+        Assert.True(Port.OCP8051(5))
+        Board.Fixture.Protection.Clear()
+        Port.MaxTime = 300
+        Assert.False(Port.OCP8051(5))
+        Assert.False(Port.OCCP8051(5))
     End Sub
 
     <Fact>
@@ -169,6 +181,9 @@ Public Class MeasureTests
     Public Sub FirmwareTextMustContainTheVersion()
         Assert.True(Port.ReadBATFW("V2.10"))
         Assert.False(Port.ReadBATFW("V3.00"))
+        Board.Fixture.FW = ""
+        Port.MaxTime = 300
+        Assert.False(Port.ReadBATFW("V2.10"))
     End Sub
 
 End Class

@@ -79,6 +79,8 @@ Public Class OfflineTests
         Assert.Equal({2000, 4000}, {tv.IDMin, tv.IDMax})
         Assert.True(tv.OCP22)
         Assert.Equal({6000, 8000}, {tv.OCP_MinCurr22, tv.OCP_MaxCurr22})
+        Assert.False(tv.TEMPERATURETOLERANCE)
+        Assert.Equal(2, tv.SockState)
     End Sub
 
     <Fact>
