@@ -81,8 +81,8 @@ Partial Public Class SerialPort
         On Error Resume Next
         Dim kt As Integer
         Dim buffer() As Byte
-        Dim A1 As String
-        Dim A2 As String
+        Dim sID As String
+        Dim sVolt As String
         Dim atnow As String
         Dim booleanReturn As Boolean
         booleanReturn = True
@@ -141,8 +141,8 @@ Partial Public Class SerialPort
                     ' The reply is taken 100 ms after the ID command is accepted.
                     Thread.Sleep(100)
                     buffer = Respone
-                    A1 = Val(buffer(4)) * 256 + buffer(3)
-                    If Val(A1) >= IDMin And Val(A1) <= IDMax Then
+                    sID = Val(buffer(4)) * 256 + buffer(3)
+                    If Val(sID) >= IDMin And Val(sID) <= IDMax Then
                     Else
                         booleanReturn = False
                         If kt >= 2 Then sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
@@ -150,18 +150,18 @@ Partial Public Class SerialPort
                     End If
 
                     ' An in-range ID ends the loop before the <10 and >65535 checks.
-                    If Not (Val(A1) >= IDMin And Val(A1) <= IDMax) Then
+                    If Not (Val(sID) >= IDMin And Val(sID) <= IDMax) Then
                     Else
                         Exit For
                     End If
 
-                    If Val(A1) < 10 Then
+                    If Val(sID) < 10 Then
                         booleanReturn = False
                         If kt >= 2 Then sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                         If kt >= 2 Then sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.ID10)) 'ID有效數字要大於10
                     End If
 
-                    If Val(A1) > 65535 Then
+                    If Val(sID) > 65535 Then
                         booleanReturn = False
                         If kt >= 2 Then sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                         If kt >= 2 Then sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.ID65535)) 'ID有效數字要小於65535
@@ -188,27 +188,27 @@ Partial Public Class SerialPort
                 BIOn()
             End If
             Application.DoEvents()
-            ' The command is sent twice. Only the first result is kept in a, and a third send
+            ' The command is sent twice. Only the first result is kept in bf, and a third send
             ' happens only if the first failed.
-            Dim a As SerialPort.Buffer = Write("CC-60-15-0-0-0", 5)
+            Dim bf As SerialPort.Buffer = Write("CC-60-15-0-0-0", 5)
             Thread.Sleep(100)
             Write("CC-60-15-0-0-0", 5)
             Thread.Sleep(100)
-            If Not a Then
-                a = Write("CC-60-15-0-0-0", 5)
+            If Not bf Then
+                bf = Write("CC-60-15-0-0-0", 5)
             End If
 
             buffer = Respone
-            A2 = Val(buffer(4)) * 256 + buffer(3)
-            Dim sbVolt As String = Nothing
-            ' If no send succeeded, sbVolt stays Nothing and Val gives 0, so the difference is the
+            sVolt = Val(buffer(4)) * 256 + buffer(3)
+            Dim sGauge As String = Nothing
+            ' If no send succeeded, sGauge stays Nothing and Val gives 0, so the difference is the
             ' whole fixture reading.
-            If a Then
-                sbVolt = ReadSMBusWord(9, False)
+            If bf Then
+                sGauge = ReadSMBusWord(9, False)
             End If
             ' The fixture voltage and SMBus word 9 must agree within OCV. For example, 12000
             ' against 11985 with OCV 20 differ by 15 and pass.
-            If Math.Abs(Val(A2) - Val(sbVolt)) > OCV Then
+            If Math.Abs(Val(sVolt) - Val(sGauge)) > OCV Then
                 If bq = SerialPort.bq._857 Or bq = SerialPort.bq._889 Or bq = SerialPort.bq._891 Then
                     BIOn()
                     BIOn()
@@ -216,14 +216,14 @@ Partial Public Class SerialPort
                 ' A mismatch gets one full re-measure, 500 ms later, before it counts.
                 Thread.Sleep(500)
                 Application.DoEvents()
-                a = Write("CC-60-15-0-0-0", 5)
+                bf = Write("CC-60-15-0-0-0", 5)
                 buffer = Respone
-                A2 = Val(buffer(4)) * 256 + buffer(3)
-                sbVolt = ReadSMBusWord(9, False)
-                If Math.Abs(Val(A2) - Val(sbVolt)) > OCV Then
+                sVolt = Val(buffer(4)) * 256 + buffer(3)
+                sGauge = ReadSMBusWord(9, False)
+                If Math.Abs(Val(sVolt) - Val(sGauge)) > OCV Then
                     ' Calibration is tried only for bq._84, only when enabled, and only when the
                     ' gap is at most iValues (20 by default).
-                    If CalibVoltage And Math.Abs(Val(A2) - Val(sbVolt)) <= iValues And bq = SerialPort.bq._84 Then
+                    If CalibVoltage And Math.Abs(Val(sVolt) - Val(sGauge)) <= iValues And bq = SerialPort.bq._84 Then
                         If CalibVoltageBQ2084(OCV) Then
                             booleanReturn = False
                             sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
@@ -381,21 +381,21 @@ Partial Public Class SerialPort
                 Dim result As Boolean = WriteSMBusWord(0, 2, 0, 5)
                 Application.DoEvents()
             End If
-            Dim Buffer As String = Nothing
+            Dim Reading As String = Nothing
             If Not bl Then
-                Buffer = ReadSMBusWord(index, False)
+                Reading = ReadSMBusWord(index, False)
             Else
-                Buffer = ReadSMBusBlock(index, Ic, True)
+                Reading = ReadSMBusBlock(index, Ic, True)
             End If
             If Not P Then
                 ' With P False, a read matches if it equals any of P1 to P4.
-                If Buffer = P1 Or Buffer = P2 Or Buffer = P3 Or Buffer = P4 Then
+                If Reading = P1 Or Reading = P2 Or Reading = P3 Or Reading = P4 Then
                     Return True
                 End If
             Else
-                ' With P True, Buffer, P1 and P2 are all strings, so the range test is textual.
+                ' With P True, Reading, P1 and P2 are all strings, so the range test is textual.
                 ' For example, "0900" lies between "0800" and "1000".
-                If Buffer >= P1 And Buffer <= P2 Then
+                If Reading >= P1 And Reading <= P2 Then
                     Return True
                 End If
             End If
@@ -415,22 +415,22 @@ Partial Public Class SerialPort
             Dim result As Boolean                               '寫入時的反饋信息
             ' Integer division: Vmax 4200, Vmin 3000, RMax 100, RMin 0 give rc = 12.
             Dim rc As Double = (Vmax - Vmin) \ (RMax - RMin)    '得出ad與rc之間的比例關係,寫入時將會以此作為計算基
-            Dim rcnow As Integer
+            Dim vnow As Integer
             Dim enow As Integer
             Dim b As Integer
             Dim a As Integer
             Dim emove As Double
             Dim x As Double
-            rcnow = Val(ReadSMBusWord(&H9, False))
-            If rcnow < Vmin Then
-                rcnow = Val(ReadSMBusWord(&H9, False))
+            vnow = Val(ReadSMBusWord(&H9, False))
+            If vnow < Vmin Then
+                vnow = Val(ReadSMBusWord(&H9, False))
             End If
             ' If the voltage is still below Vmin after two reads, nothing is written.
-            If rcnow < Vmin Then
+            If vnow < Vmin Then
                 Return False
             End If
             ' With rc 12 and a voltage of 3600: (3600-3000)/12 = 50, plus RMin 0, gives emove 50.
-            emove = (rcnow - Vmin) / rc \ 1 + RMin '電壓推算校准結果
+            emove = (vnow - Vmin) / rc \ 1 + RMin '電壓推算校准結果
             If emove < RMin Then emove = RMin
             enow = Val(ReadSMBusWord(&H10, False)) '讀電荷目前得(0.01mAH)
             ' A charge below 100 is read again, up to two more times.

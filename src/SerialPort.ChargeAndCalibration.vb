@@ -25,11 +25,11 @@ Partial Public Class SerialPort
         If Volt Then
             Dim jj As Integer = 0
 
-            Dim tmpTemper, answerVoltage As Integer
+            Dim gaugeVoltage, answerVoltage As Integer
             For jj = 0 To 5
 
 
-                tmpTemper = ReadSMBusWord(9, False)
+                gaugeVoltage = ReadSMBusWord(9, False)
 
                 answerVoltage = 0
                 If Write("CC-60-15-0-0-0", 5) = Buffer.Ined Then
@@ -44,8 +44,8 @@ Partial Public Class SerialPort
 
                 ' Only readings above 1000 count. Three matches within VoltageCriterion out of at
                 ' most six samples are needed.
-                If answerVoltage > 1000 And tmpTemper > 1000 Then
-                    If Math.Abs(answerVoltage) <= Math.Abs(tmpTemper) + VoltageCriterion And Math.Abs(answerVoltage) >= Math.Abs(tmpTemper) - VoltageCriterion Then
+                If answerVoltage > 1000 And gaugeVoltage > 1000 Then
+                    If Math.Abs(answerVoltage) <= Math.Abs(gaugeVoltage) + VoltageCriterion And Math.Abs(answerVoltage) >= Math.Abs(gaugeVoltage) - VoltageCriterion Then
                         i = i + 1
                         If i >= 3 Then
                             Exit For
@@ -79,18 +79,18 @@ Partial Public Class SerialPort
             retCurCriter = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, ICurrVal)
 
 
-            Dim CurrVal, Voltage As Integer
+            Dim CurrVal, gaugeCurrent As Integer
 
             Dim j As Integer = 0
 
             Do
                 CurrVal = Read821Value(5)
-                Voltage = Val("&h" & ReadSMBusWord(10, True))
+                gaugeCurrent = Val("&h" & ReadSMBusWord(10, True))
 
                 ' Both the load reading and the gauge reading must be within CurrentCriterion of
                 ' ICurrVal. With the defaults that is 1992..2008. Three hits out of 11 samples 1 s
                 ' apart are needed.
-                If Math.Abs(CurrVal) <= Math.Abs(ICurrVal) + CurrentCriterion And Math.Abs(CurrVal) >= Math.Abs(ICurrVal) - CurrentCriterion And Math.Abs(Math.Abs(Voltage) - Math.Abs(ICurrVal)) <= CurrentCriterion Then
+                If Math.Abs(CurrVal) <= Math.Abs(ICurrVal) + CurrentCriterion And Math.Abs(CurrVal) >= Math.Abs(ICurrVal) - CurrentCriterion And Math.Abs(Math.Abs(gaugeCurrent) - Math.Abs(ICurrVal)) <= CurrentCriterion Then
                     i = i + 1
                     If i >= 3 Then
                         Set821Mos(Mos.DisChargeMosOff)
@@ -433,11 +433,11 @@ Partial Public Class SerialPort
                 ' pass and the offsets add up across passes.
                 If CurrentValue - SetCurr > 3 Or CurrentValue - SetCurr < -3 Then
                     Dim outi As Double
-                    Dim voltageTmp As Long = CurrentValue - SetCurr
+                    Dim diff As Long = CurrentValue - SetCurr
                     If CurrentValue - SetCurr = -2000 Then
                         outi = 100
                     End If
-                    outi = outi + voltageTmp
+                    outi = outi + diff
                     If Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, SetCurr - outi) Then
 
                     End If
@@ -636,8 +636,8 @@ Partial Public Class SerialPort
     Public Function CalibVoltageBQ2084(ByVal iCriterion As Integer) As UInt16
         Dim answerVoltagePackAdc As Integer = 0
         Dim tmpWorkAnqy As Boolean
-        Dim tmpTemper, tmpVoltage As Integer
-        tmpTemper = ReadSMBusWord(9, False)
+        Dim gaugeVoltage, firstReading As Integer
+        gaugeVoltage = ReadSMBusWord(9, False)
 
         tmpWorkAnqy = Write("CC-60-15-0-0-0", 5)
         If Respone IsNot Nothing AndAlso Respone.Length > 3 Then
@@ -646,12 +646,12 @@ Partial Public Class SerialPort
         Dim iOK As Integer
         ' Readings of 1000 or more are used as is. A lower one is re-read up to 8 times until a
         ' reading is within 5 of the first. If none is, iOK ends at 8 and the method returns 1.
-        If tmpTemper < 1000 Then
+        If gaugeVoltage < 1000 Then
             For iOK = 0 To 7
-                tmpTemper = ReadSMBusWord(9, False)
+                gaugeVoltage = ReadSMBusWord(9, False)
 
-                If iOK = 0 Then tmpVoltage = tmpTemper
-                If iOK <> 0 AndAlso Math.Abs(tmpTemper - tmpVoltage) <= 5 Then Exit For
+                If iOK = 0 Then firstReading = gaugeVoltage
+                If iOK <> 0 AndAlso Math.Abs(gaugeVoltage - firstReading) <= 5 Then Exit For
 
             Next iOK
         Else
@@ -672,8 +672,8 @@ Partial Public Class SerialPort
                 If Respone IsNot Nothing AndAlso Respone.Length > 3 Then
                     answerVoltagePackAdc = Respone(4) * 256 + Respone(3)
                 End If
-                If iOK = 0 Then tmpVoltage = answerVoltagePackAdc
-                If iOK <> 0 AndAlso Math.Abs(answerVoltagePackAdc - tmpVoltage) <= 5 Then Exit For
+                If iOK = 0 Then firstReading = answerVoltagePackAdc
+                If iOK <> 0 AndAlso Math.Abs(answerVoltagePackAdc - firstReading) <= 5 Then Exit For
 
             Next iOK
         Else
@@ -684,47 +684,47 @@ Partial Public Class SerialPort
 
 
         If iOK > 7 Then : Return 2 : End If
-        If Math.Abs(answerVoltagePackAdc - tmpTemper) <= iCriterion Then
+        If Math.Abs(answerVoltagePackAdc - gaugeVoltage) <= iCriterion Then
             Return 0
         End If
 
 
         Dim ii As Integer
         Dim eeArray As String()
-        Dim tmpBoolAnqy As Boolean
-        Dim gain18HighByte As Integer = 0
+        Dim matched As Boolean
+        Dim gain As Integer = 0
         Dim j As Integer = 0
 
         Do
             eeArray = Read16BEE(108, 15)
-            tmpBoolAnqy = True
+            matched = True
             For ii = 0 To 15
                 ' An EE entry of "*" matches any byte. Otherwise all 16 bytes must equal
                 ' EE(192..207) before the gain is trusted. Four reads are tried.
                 If EE(192 + ii) <> "*" AndAlso eeArray(ii) <> EE(192 + ii) Then
-                    tmpBoolAnqy = False
+                    matched = False
                     Exit For
                 End If
             Next ii
-            If tmpBoolAnqy Then
+            If matched Then
                 ' Voltage gain is bytes 9 (high) and 10 (low), as hex text.
-                gain18HighByte = Val("&H" & eeArray(9)) * 256 + Val("&H" & eeArray(10))
+                gain = Val("&H" & eeArray(9)) * 256 + Val("&H" & eeArray(10))
                 Exit Do
             End If
             j = j + 1
         Loop Until j > 3
-        If Not tmpBoolAnqy Then
+        If Not matched Then
             Return 3
         End If
         ' New gain = old gain scaled by load/gauge. Load 8400, gauge 8000 and old gain 20000 give
         ' 21000 = &H5208, so 0x52 goes to 201 and 0x08 to 202.
-        gain18HighByte = Int(answerVoltagePackAdc / tmpTemper * gain18HighByte)
+        gain = Int(answerVoltagePackAdc / gaugeVoltage * gain)
 
         ' Each byte is written twice.
-        tmpBoolAnqy = WriteLowByte50(201, gain18HighByte \ 256, 5)
-        tmpBoolAnqy = WriteLowByte50(202, gain18HighByte Mod 256, 5)
-        tmpBoolAnqy = WriteLowByte50(201, gain18HighByte \ 256, 5)
-        tmpBoolAnqy = WriteLowByte50(202, gain18HighByte Mod 256, 5)
+        matched = WriteLowByte50(201, gain \ 256, 5)
+        matched = WriteLowByte50(202, gain Mod 256, 5)
+        matched = WriteLowByte50(201, gain \ 256, 5)
+        matched = WriteLowByte50(202, gain Mod 256, 5)
 
         RefishBQ2084()
         Thread.Sleep(1000)
@@ -733,7 +733,7 @@ Partial Public Class SerialPort
 
         Dim i As UInt16 = 0
         Do
-            tmpTemper = ReadSMBusWord(9, False)
+            gaugeVoltage = ReadSMBusWord(9, False)
             tmpWorkAnqy = Write("CC-60-15-0-0-0", 5)
 
             If Respone IsNot Nothing Then
@@ -749,8 +749,8 @@ Partial Public Class SerialPort
 
             ' Both readings must exceed 1000 to count. The six checks run back to back after a
             ' single 1 s wait.
-            If answerVoltagePackAdc > 1000 And tmpTemper > 1000 Then
-                If Math.Abs(answerVoltagePackAdc - tmpTemper) <= iCriterion Then
+            If answerVoltagePackAdc > 1000 And gaugeVoltage > 1000 Then
+                If Math.Abs(answerVoltagePackAdc - gaugeVoltage) <= iCriterion Then
                     Return 0
                 End If
             End If
@@ -768,20 +768,20 @@ Partial Public Class SerialPort
     ''' Return codes match CalibVoltageBQ2084: 0, 1, 2, 3 or 9.
     ''' </summary>
     Public Function CalibCurrentBQ2084(ByVal iCriterion As Integer) As UInt16
-        Dim tmpBoolAnqy As Boolean
-        Dim tmp, tmpVoltage As Integer
+        Dim matched As Boolean
+        Dim gaugeCurrent, firstReading As Integer
         Dim answerValue As Integer = Read821Value(5)
 
-        tmp = ReadSMBusWord(10, False)
+        gaugeCurrent = ReadSMBusWord(10, False)
         Dim iOK As Integer = 0
-        tmpVoltage = 0
-        tmpBoolAnqy = True
-        If tmp < 1000 Then
+        firstReading = 0
+        matched = True
+        If gaugeCurrent < 1000 Then
             For iOK = 0 To 7
-                tmp = ReadSMBusWord(10, False)
+                gaugeCurrent = ReadSMBusWord(10, False)
 
-                If iOK = 0 Then tmpVoltage = tmp
-                If iOK <> 0 AndAlso Math.Abs(tmp - tmpVoltage) <= 5 Then Exit For
+                If iOK = 0 Then firstReading = gaugeCurrent
+                If iOK <> 0 AndAlso Math.Abs(gaugeCurrent - firstReading) <= 5 Then Exit For
 
             Next iOK
         Else
@@ -799,8 +799,8 @@ Partial Public Class SerialPort
 
             For iOK = 0 To 7
                 answerValue = Read821Value(5)
-                If iOK = 0 Then tmpVoltage = answerValue
-                If iOK <> 0 AndAlso Math.Abs(answerValue - tmpVoltage) <= 5 Then Exit For
+                If iOK = 0 Then firstReading = answerValue
+                If iOK <> 0 AndAlso Math.Abs(answerValue - firstReading) <= 5 Then Exit For
 
             Next iOK
         Else
@@ -811,45 +811,45 @@ Partial Public Class SerialPort
 
 
         If iOK > 7 Then : Return 2 : End If
-        If Math.Abs(answerValue - tmp) <= iCriterion Then
+        If Math.Abs(answerValue - gaugeCurrent) <= iCriterion Then
             Return 0
         End If
 
-        Dim tmpStringArray As String()
-        Dim gain18AbHighByte As Integer = 0
+        Dim eeArray As String()
+        Dim gain As Integer = 0
         Dim j As Integer = 0
         Dim k As Integer
         Do
-            tmpStringArray = Read16BEE(108, 15)
-            tmpBoolAnqy = True
+            eeArray = Read16BEE(108, 15)
+            matched = True
             For k = 0 To 15
-                If EE(192 + k) <> "*" AndAlso tmpStringArray(k) <> EE(192 + k) Then
-                    tmpBoolAnqy = False
+                If EE(192 + k) <> "*" AndAlso eeArray(k) <> EE(192 + k) Then
+                    matched = False
                     Exit For
                 End If
             Next k
-            If tmpBoolAnqy Then
+            If matched Then
                 ' Current gain is bytes 11 (high) and 12 (low), as hex text.
-                gain18AbHighByte = Val("&H" & tmpStringArray(11)) * 256 + Val("&H" & tmpStringArray(12))
+                gain = Val("&H" & eeArray(11)) * 256 + Val("&H" & eeArray(12))
                 Exit Do
             End If
             j = j + 1
         Loop Until j > 3
-        If Not tmpBoolAnqy Then
+        If Not matched Then
             Return 3
         End If
 
         ' Same scaling as the voltage gain, using load current over gauge current.
-        gain18AbHighByte = (Int(answerValue / tmp * gain18AbHighByte))
+        gain = (Int(answerValue / gaugeCurrent * gain))
 
 
 
         ' The current gain goes back where it was read, image bytes 203 and 204.
-        tmpBoolAnqy = WriteLowByte50(203, gain18AbHighByte \ 256, 5)
-        tmpBoolAnqy = WriteLowByte50(204, gain18AbHighByte Mod 256, 5)
+        matched = WriteLowByte50(203, gain \ 256, 5)
+        matched = WriteLowByte50(204, gain Mod 256, 5)
 
-        tmpBoolAnqy = WriteLowByte50(203, gain18AbHighByte \ 256, 5)
-        tmpBoolAnqy = WriteLowByte50(204, gain18AbHighByte Mod 256, 5)
+        matched = WriteLowByte50(203, gain \ 256, 5)
+        matched = WriteLowByte50(204, gain Mod 256, 5)
 
         RefishBQ2084()
         Thread.Sleep(1000)
@@ -857,14 +857,14 @@ Partial Public Class SerialPort
 
         Dim j1 As UInt16 = 0
         Do
-            tmp = ReadSMBusWord(10, False)
+            gaugeCurrent = ReadSMBusWord(10, False)
 
 
             answerValue = Read821Value(5)
 
 
-            If answerValue > 1000 And tmp > 1000 Then
-                If Math.Abs(answerValue - tmp) <= iCriterion Then
+            If answerValue > 1000 And gaugeCurrent > 1000 Then
+                If Math.Abs(answerValue - gaugeCurrent) <= iCriterion Then
                     Return 0
 
                 End If

@@ -260,7 +260,7 @@ Partial Public Class SerialPort
     Public Function Complied16BEE(ByVal ILen As Integer, Optional ByVal ListBox2 As ListBox = Nothing) As Boolean
         If Me.EE Is Nothing Then Return False
         If EE.Length <> ILen Then Return False
-        Dim sretan() As String
+        Dim rowData() As String
         ' Returns False only when there is no image or its length differs from ILen.
         ' Mismatches go to sbErrCode and still return True.
         Dim ei As Integer
@@ -273,29 +273,29 @@ Partial Public Class SerialPort
             ' Row &H6D always uses the default 16-byte length, even when it is the last row.
             If ((i = &H6D)) Then
                 Do
-                    sretan = Nothing
-                    sretan = Read16BEE(&H6D)
+                    rowData = Nothing
+                    rowData = Read16BEE(&H6D)
                     ei += 1
-                Loop Until (ReadEE16BComplit(sretan, i)) Or ei >= 3
+                Loop Until (ReadEE16BComplit(rowData, i)) Or ei >= 3
             Else
                 Do
-                    sretan = Nothing
-                    sretan = Read16BEE(i, IIf(i = (ILen \ 16) + &H60, IIf(Not ILen Mod 16 = 0, ILen Mod 16 - 1, 15), 15))
+                    rowData = Nothing
+                    rowData = Read16BEE(i, IIf(i = (ILen \ 16) + &H60, IIf(Not ILen Mod 16 = 0, ILen Mod 16 - 1, 15), 15))
                     ei += 1
-                Loop Until (ReadEE16BComplit(sretan, i)) Or ei >= 3
+                Loop Until (ReadEE16BComplit(rowData, i)) Or ei >= 3
             End If
 
             For i1 As Integer = 0 To IIf(i = (ILen \ 16) + &H60, IIf(Not ILen Mod 16 = 0, ILen Mod 16 - 1, 15), 15)
                 ' A failed add is skipped silently.
                 Try
                     If ListBox2 IsNot Nothing _
-                    Then ListBox2.Items.Add(((i - 96) * 16 + i1).ToString("000") & " [" & ((i - 96) * 16 + i1).ToString("X3") & "]" & "  =   " & sretan(i1))
-                    ReadEEData.Add(sretan(i1))
+                    Then ListBox2.Items.Add(((i - 96) * 16 + i1).ToString("000") & " [" & ((i - 96) * 16 + i1).ToString("X3") & "]" & "  =   " & rowData(i1))
+                    ReadEEData.Add(rowData(i1))
                 Catch ex As Exception
                 End Try
                 ' Entries holding "*" are never compared.
                 If InStr(Me.EE((i - 96) * 16 + i1), "*") = False Then
-                    If Not Me.EE((i - 96) * 16 + i1) = sretan(i1) Then
+                    If Not Me.EE((i - 96) * 16 + i1) = rowData(i1) Then
 
 
                         ' Each mismatch adds the mode letter (F, M or S, otherwise Q), then
@@ -321,7 +321,7 @@ Partial Public Class SerialPort
     Public Function Complied64BEE(ByVal EE() As String, ByVal ILen As Integer, Optional ByVal Listbox2 As ListBox = Nothing) As Boolean
         If EE Is Nothing Then Return False
         If EE.Length <> ILen Then Return False
-        Dim sretan() As String
+        Dim rowData() As String
         Dim ei As Integer
         ReadEEData = New List(Of String)
         If Listbox2 IsNot Nothing Then Listbox2.Items.Clear()
@@ -332,20 +332,20 @@ Partial Public Class SerialPort
 
 
             Do
-                sretan = Nothing
-                sretan = Read64BEE(i, IIf(i = (ILen \ 64) + 88, IIf(Not ILen Mod 64 = 0, ILen Mod 64 - 1, 63), 63))
+                rowData = Nothing
+                rowData = Read64BEE(i, IIf(i = (ILen \ 64) + 88, IIf(Not ILen Mod 64 = 0, ILen Mod 64 - 1, 63), 63))
                 ei += 1
-            Loop Until ReadEE64BComplit(sretan, i) Or ei >= 3
+            Loop Until ReadEE64BComplit(rowData, i) Or ei >= 3
             For i1 As Integer = 0 To IIf(i = (ILen \ 64) + 88, IIf(Not ILen Mod 64 = 0, ILen Mod 64 - 1, 63), 63)
                 Try
                     If Listbox2 IsNot Nothing _
-                    Then Listbox2.Items.Add(((i - 88) * 64 + i1).ToString("X3") & "  =   " & sretan(i1))
-                    ReadEEData.Add(sretan(i1))
+                    Then Listbox2.Items.Add(((i - 88) * 64 + i1).ToString("X3") & "  =   " & rowData(i1))
+                    ReadEEData.Add(rowData(i1))
                 Catch ex As Exception
 
                 End Try
                 If InStr(EE((i - 88) * 64 + i1), "*") = False Then
-                    If Not EE((i - 88) * 64 + i1) = sretan(i1) Then
+                    If Not EE((i - 88) * 64 + i1) = rowData(i1) Then
 
 
                         Me.sbErrCode.Append(IIf(Me.FormAtMode = Mode.Final, "F", IIf(Me.FormAtMode = Mode.Middle, "M", IIf(Me.FormAtMode = Mode.Sorting, "S", "Q"))))

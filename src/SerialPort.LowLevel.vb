@@ -46,11 +46,11 @@ Partial Public Class SerialPort
     ''' </summary>
     Public Sub Delay(ByVal sTime As Long)
         Dim now As Long
-        Dim max_time As Long = timeGetTime()
+        Dim start As Long = timeGetTime()
         Do
             Application.DoEvents()
             now = timeGetTime
-        Loop Until (now - max_time) > sTime
+        Loop Until (now - start) > sTime
     End Sub
 
     Public Sub ClearPortBuffer()

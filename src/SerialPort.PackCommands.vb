@@ -21,23 +21,23 @@ Partial Public Class SerialPort
             Dim x As Boolean
             Dim B As Integer, A As Integer, Rc As Integer
 
-            Dim vx As Double, Temp As Integer
+            Dim vx As Double, vnow As Integer
             Dim k As Double = (Vmax - Vmin) / (RMax - RMin)
 
             ' A reading below Vmin is retried once before the calibration is abandoned.
-            Temp = Val(ReadSMBusWord(9, False))
-            If Temp < Vmin Then
-                Temp = Val(ReadSMBusWord(9, False))
+            vnow = Val(ReadSMBusWord(9, False))
+            If vnow < Vmin Then
+                vnow = Val(ReadSMBusWord(9, False))
             End If
 
-            If Temp < Vmin Then
+            If vnow < Vmin Then
                 Return False
             End If
 
             ' Maps the voltage linearly onto RMin..RMax. With Double operands, \ 1 converts to
             ' Long, which rounds to nearest (ties to even) rather than truncating. Example: Vmin
             ' 3000, Vmax 4200, RMin 0 and RMax 100 give k = 12, so a reading of 3600 gives 50.
-            vx = (((Temp - Vmin) / k) \ 1) + RMin
+            vx = (((vnow - Vmin) / k) \ 1) + RMin
             ' vx can only fall below RMin when k is negative, that is, Vmax below Vmin or RMax
             ' below RMin.
             If vx < RMin Then

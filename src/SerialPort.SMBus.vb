@@ -489,15 +489,15 @@ Partial Public Class SerialPort
             ' Cells are read downward from Add, so the default reads 3B, 3A, 39 and 38.
             V(I) = ReadSMBusWord(Add - I)
         Next
-        Dim VMin As Integer
-        VMin = 0
+        Dim Swap As Integer
+        Swap = 0
         ' Sorts V(0) to V(C) ascending. C must be 3 or less, since V has four entries.
         For I As Integer = 0 To C
             For II As Integer = I + 1 To C
                 If V(I) > V(II) Then
-                    VMin = V(II)
+                    Swap = V(II)
                     V(II) = V(I)
-                    V(I) = VMin
+                    V(I) = Swap
                 End If
             Next
         Next
@@ -539,10 +539,10 @@ Partial Public Class SerialPort
         If atf Then
             If Write("CC-60-10-00-00", 5) = Buffer.Ined Then
                 Dim Res As Byte() = Respone
-                Dim Volt As String = Val(Res(4)) * 256 + Res(3)
-                VoBox.Text = Volt
+                Dim Reading As String = Val(Res(4)) * 256 + Res(3)
+                VoBox.Text = Reading
                 ' Readings below 10 or above 65530 are treated as no pack present.
-                If Val(Volt) >= 10 And Val(Volt) <= 65530 Then
+                If Val(Reading) >= 10 And Val(Reading) <= 65530 Then
                     Return Connection.Connection
                 Else
                     Return Connection.NoConnection
@@ -555,10 +555,10 @@ Partial Public Class SerialPort
         If idf Then
             If Write("CC-60-13-0-0-0", 5) = Buffer.Ined Then
                 Dim Res As Byte() = Respone
-                Dim Volt As String = Val(Res(4)) * 256 + Res(3)
+                Dim Reading As String = Val(Res(4)) * 256 + Res(3)
                 ' In this branch the box is updated only for an in-range reading.
-                If Val(Volt) >= 10 And Val(Volt) <= 65530 Then
-                    VoBox.Text = Volt
+                If Val(Reading) >= 10 And Val(Reading) <= 65530 Then
+                    VoBox.Text = Reading
                     OnLineMiddle = Connection.Connection
                 Else
                     OnLineMiddle = Connection.NoConnection

@@ -153,9 +153,9 @@ Partial Public Class SerialPort
                 .WriteTimeout = 200
                 .ReadTimeout = 1000
                 Try
-                    Dim PortNmae As String() = IO.Ports.SerialPort.GetPortNames()
-                    If PortNmae.Length > 0 Then
-                        For Each s As String In PortNmae
+                    Dim PortNames As String() = IO.Ports.SerialPort.GetPortNames()
+                    If PortNames.Length > 0 Then
+                        For Each s As String In PortNames
                             If .IsOpen = False Then
                                 .PortName = s
                                 Try
@@ -335,7 +335,7 @@ Partial Public Class SerialPort
 
     Public Function WaitDataRespone() As Buffer
         Try
-            Dim a As Boolean = True
+            Dim TimedOut As Boolean = True
             Dim T As Long = timeGetTime
             Do While timeGetTime - T <= MaxTime
                 If Flag = True Then
@@ -343,14 +343,14 @@ Partial Public Class SerialPort
                     ' DoEvents keeps the form responsive during the 20 ms polling.
                     Application.DoEvents()
                 Else
-                    a = False
+                    TimedOut = False
                     Exit Do
                 End If
             Loop
             ' Flag was never cleared within MaxTime. It is reset so the next Write is not refused
             ' as Busy. Both buffers are emptied so a late reply is not taken as the answer to the
             ' next command.
-            If a = True Then
+            If TimedOut = True Then
                 Flag = False
                 _SerialPort.DiscardInBuffer()
                 _SerialPort.DiscardOutBuffer()
@@ -370,11 +370,11 @@ Partial Public Class SerialPort
         Try
             If ReadDataLength <> 0 Then
                 Dim DataCum As Integer = _SerialPort.BytesToRead
-                Dim Count As Long = timeGetTime
+                Dim Start As Long = timeGetTime
                 ' When ReadDataLength is set, this spins until exactly that many bytes are
                 ' buffered or MaxTime ms pass. It then reads whatever has arrived, even a short
                 ' reply.
-                Do While Not DataCum = ReadDataLength And timeGetTime - Count < MaxTime
+                Do While Not DataCum = ReadDataLength And timeGetTime - Start < MaxTime
                     DataCum = _SerialPort.BytesToRead
                 Loop
                 If DataCum > 0 Then
