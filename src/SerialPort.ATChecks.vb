@@ -378,7 +378,7 @@ Partial Public Class SerialPort
         For Kblock = 0 To 2
             ' Register 0 first gets the word 0x0002 written to command 0 on every try.
             If index = 0 Then
-                Dim result As Boolean = WriteSMBusWord(0, 2, 0, 5)
+                WriteSMBusWord(0, 2, 0, 5)
                 Application.DoEvents()
             End If
             Dim Reading As String = Nothing
@@ -412,7 +412,6 @@ Partial Public Class SerialPort
                 CreateError(80519, "WriteRC", "比对档RC参数值错误,导致数学运算移位,除以0", False)
                 Return False
             End If
-            Dim result As Boolean                               '寫入時的反饋信息
             ' Integer division: Vmax 4200, Vmin 3000, RMax 100, RMin 0 give rc = 12.
             Dim rc As Double = (Vmax - Vmin) \ (RMax - RMin)    '得出ad與rc之間的比例關係,寫入時將會以此作為計算基
             Dim vnow As Integer
@@ -443,9 +442,9 @@ Partial Public Class SerialPort
             ' The charge scaled by emove percent. For example, 2000 at 50 gives 1000.
             x = enow * (emove * 0.01)
             ' Words are written low byte then high byte. For example, 1000 is sent as 232 and 3.
-            result = WriteSMBusWord(&HC, Emax Mod 256, Emax \ 256, 5) '寫入目標補償額
+            WriteSMBusWord(&HC, Emax Mod 256, Emax \ 256, 5) '寫入目標補償額
             Application.DoEvents()
-            result = WriteSMBusWord(&HF, x Mod 256, x \ 256, 5)  '寫入目前電壓所代表之電量
+            WriteSMBusWord(&HF, x Mod 256, x \ 256, 5)  '寫入目前電壓所代表之電量
             Application.DoEvents()
             b = Val(ReadSMBusWord(&HC, False))   '讀設計電荷
             a = Val(ReadSMBusWord(&HD, False))   '讀EE中的RC 
@@ -454,9 +453,9 @@ Partial Public Class SerialPort
             If b = Emax And a <= RMax And a >= RMin Then
                 Return True
             Else
-                result = WriteSMBusWord(&HC, Emax Mod 256, Emax \ 256, 5) '寫入目標補償額
+                WriteSMBusWord(&HC, Emax Mod 256, Emax \ 256, 5) '寫入目標補償額
                 Application.DoEvents()
-                result = WriteSMBusWord(&HF, x Mod 256, x \ 256, 5)  '寫入目前電壓所代表之電量
+                WriteSMBusWord(&HF, x Mod 256, x \ 256, 5)  '寫入目前電壓所代表之電量
                 b = Val(ReadSMBusWord(&HC, False))   '讀設計電荷
                 a = Val(ReadSMBusWord(&HD, False))
                 If b = Emax And a <= RMax And a >= RMin Then

@@ -74,9 +74,9 @@ Partial Public Class SerialPort
             Set821Mos(Mos.DisChargeMosOn)
 
 
-            Dim retCurCriter As Boolean = Write821C60Command(Function821CurrentVoltage.DisChargeVoltage, 16800)
+            Write821C60Command(Function821CurrentVoltage.DisChargeVoltage, 16800)
 
-            retCurCriter = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, ICurrVal)
+            Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, ICurrVal)
 
 
             Dim CurrVal, gaugeCurrent As Integer
@@ -101,9 +101,9 @@ Partial Public Class SerialPort
                 Else
                     ' Setpoints are re-sent only on the first three misses.
                     If j < 3 Then
-                        retCurCriter = Write821C60Command(Function821CurrentVoltage.DisChargeVoltage, 16800)
+                        Write821C60Command(Function821CurrentVoltage.DisChargeVoltage, 16800)
 
-                        retCurCriter = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, ICurrVal)
+                        Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, ICurrVal)
                     End If
 
                 End If
@@ -277,23 +277,21 @@ Partial Public Class SerialPort
 
 
     Public Function DataClock(ByVal Run As Boolean, Optional ByVal Div As Integer = 5000, Optional ByVal Civ As Integer = 5000) As Boolean
-        Dim retvalue As Boolean = False
         ' Run = False skips the test and counts as a pass.
         If Run = False Then Return True
 
-        retvalue = Write("CC-60-1B-01-00-00", 5)
+        Write("CC-60-1B-01-00-00", 5)
         Threading.Thread.Sleep(50)
 
         Dim answerArray As Byte() = Respone
         If answerArray IsNot Nothing Then
 
-            ' Only the CC 60 header in the response decides. The Write results in retvalue are not
-            ' checked.
+            ' Only the CC 60 header in the response decides. The Write results are not checked.
             If answerArray(0) = &HCC And answerArray(1) = &H60 Then
                 Dim n1 As Integer = answerArray(4) * 256 + answerArray(3)
 
 
-                retvalue = Write("CC-60-1C-01-00-00", 5)
+                Write("CC-60-1C-01-00-00", 5)
                 Threading.Thread.Sleep(50)
                 answerArray = Respone
                 If answerArray IsNot Nothing Then
@@ -391,20 +389,19 @@ Partial Public Class SerialPort
         End If
 
         Application.DoEvents()
-        Dim retCurCriter As Boolean
         If CH Then
             'Set 821 Charge Voltage
-            retCurCriter = Write821C60Command(Function821CurrentVoltage.ChargeVoltage, SetVol)
+            Write821C60Command(Function821CurrentVoltage.ChargeVoltage, SetVol)
 
             'Set 821 Charge Current 
-            retCurCriter = Write821C60Command(Function821CurrentVoltage.ChargeCurrent, SetCurr)
+            Write821C60Command(Function821CurrentVoltage.ChargeCurrent, SetCurr)
 
         Else
             'Set 821 DisCharge Voltage
-            retCurCriter = Write821C60Command(Function821CurrentVoltage.DisChargeVoltage, SetVol)
+            Write821C60Command(Function821CurrentVoltage.DisChargeVoltage, SetVol)
 
             'Set 821 DisCharge Current 
-            retCurCriter = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, SetCurr)
+            Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, SetCurr)
         End If
 
 
@@ -483,9 +480,9 @@ Partial Public Class SerialPort
                 ' SetCurr.
                 If CurrentValue < SetCurr - 1000 Then
 
-                    retCurCriter = Write821C60Command(Function821CurrentVoltage.ChargeVoltage, SetVol)
+                    Write821C60Command(Function821CurrentVoltage.ChargeVoltage, SetVol)
 
-                    retCurCriter = Write821C60Command(Function821CurrentVoltage.ChargeCurrent, SetCurr)
+                    Write821C60Command(Function821CurrentVoltage.ChargeCurrent, SetCurr)
 
                     Application.DoEvents()
                 Else
@@ -513,7 +510,7 @@ Partial Public Class SerialPort
                 If DisChargeVcell Then
                     ' Cell count from SetVol: 3001-4999 is 1, 5001-8999 is 2, and anything else,
                     ' including exact boundaries, is 3, the highest TvCells reads. 8400 gives 2.
-                    retCurCriter = TvCells(IIf(SetVol > 3000 And SetVol < 5000, 1, IIf(SetVol > 5000 And SetVol < 9000, 2, IIf(SetVol > 9000 And SetVol < 14000, 3, 3))), DischargeVcelltAL, VcellIndex)
+                    TvCells(IIf(SetVol > 3000 And SetVol < 5000, 1, IIf(SetVol > 5000 And SetVol < 9000, 2, IIf(SetVol > 9000 And SetVol < 14000, 3, 3))), DischargeVcelltAL, VcellIndex)
                 End If
 
 
@@ -521,7 +518,7 @@ Partial Public Class SerialPort
 
                     If Not Set821Mos(Mos.DisChargeMosOff) Then
 
-                        retCurCriter = Set821Mos(Mos.DisChargeMosOff)
+                        Set821Mos(Mos.DisChargeMosOff)
                     End If
 
                     Return True
@@ -531,7 +528,7 @@ Partial Public Class SerialPort
                     If Pre Then
                         If Not Set821Mos(Mos.ChgMosOff) Then
 
-                            retCurCriter = Set821Mos(Mos.ChgMosOff)
+                            Set821Mos(Mos.ChgMosOff)
                         End If
 
                         Return True
@@ -549,13 +546,13 @@ Partial Public Class SerialPort
                             If (stopCap - StartCap) > 0 Then
                                 If Not Set821Mos(Mos.ChgMosOff) Then
 
-                                    retCurCriter = Set821Mos(Mos.ChgMosOff)
+                                    Set821Mos(Mos.ChgMosOff)
                                 End If
                                 Return True
                             ElseIf k = 6 Then
                                 If Not Set821Mos(Mos.ChgMosOff) Then
 
-                                    retCurCriter = Set821Mos(Mos.ChgMosOff)
+                                    Set821Mos(Mos.ChgMosOff)
                                 End If
 
                                 sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
@@ -599,7 +596,7 @@ Partial Public Class SerialPort
             If retCurrent = 0 Then
                 If Not Set821Mos(Mos.DisChargeMosOff) Then
 
-                    retCurCriter = Set821Mos(Mos.DisChargeMosOff)
+                    Set821Mos(Mos.DisChargeMosOff)
                 End If
 
                 Return True
@@ -608,12 +605,12 @@ Partial Public Class SerialPort
         End If
         If Not Set821Mos(Mos.DisChargeMosOff) Then
 
-            retCurCriter = Set821Mos(Mos.DisChargeMosOff)
+            Set821Mos(Mos.DisChargeMosOff)
         End If
 
         If Not Set821Mos(Mos.ChgMosOff) Then
 
-            retCurCriter = Set821Mos(Mos.ChgMosOff)
+            Set821Mos(Mos.ChgMosOff)
         End If
 
         sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
@@ -635,11 +632,10 @@ Partial Public Class SerialPort
     ''' </summary>
     Public Function CalibVoltageBQ2084(ByVal iCriterion As Integer) As UInt16
         Dim answerVoltagePackAdc As Integer = 0
-        Dim tmpWorkAnqy As Boolean
         Dim gaugeVoltage, firstReading As Integer
         gaugeVoltage = ReadSMBusWord(9, False)
 
-        tmpWorkAnqy = Write("CC-60-15-0-0-0", 5)
+        Write("CC-60-15-0-0-0", 5)
         If Respone IsNot Nothing AndAlso Respone.Length > 3 Then
             answerVoltagePackAdc = Respone(4) * 256 + Respone(3)
         End If
@@ -668,7 +664,7 @@ Partial Public Class SerialPort
         If answerVoltagePackAdc < 1000 Then
 
             For iOK = 0 To 7
-                tmpWorkAnqy = Write("CC-60-15-0-0-0", 5)
+                Write("CC-60-15-0-0-0", 5)
                 If Respone IsNot Nothing AndAlso Respone.Length > 3 Then
                     answerVoltagePackAdc = Respone(4) * 256 + Respone(3)
                 End If
@@ -721,10 +717,10 @@ Partial Public Class SerialPort
         gain = Int(answerVoltagePackAdc / gaugeVoltage * gain)
 
         ' Each byte is written twice.
-        matched = WriteLowByte50(201, gain \ 256, 5)
-        matched = WriteLowByte50(202, gain Mod 256, 5)
-        matched = WriteLowByte50(201, gain \ 256, 5)
-        matched = WriteLowByte50(202, gain Mod 256, 5)
+        WriteLowByte50(201, gain \ 256, 5)
+        WriteLowByte50(202, gain Mod 256, 5)
+        WriteLowByte50(201, gain \ 256, 5)
+        WriteLowByte50(202, gain Mod 256, 5)
 
         RefishBQ2084()
         Thread.Sleep(1000)
@@ -734,7 +730,7 @@ Partial Public Class SerialPort
         Dim i As UInt16 = 0
         Do
             gaugeVoltage = ReadSMBusWord(9, False)
-            tmpWorkAnqy = Write("CC-60-15-0-0-0", 5)
+            Write("CC-60-15-0-0-0", 5)
 
             If Respone IsNot Nothing Then
                 If Respone.Length > 3 Then
@@ -845,11 +841,11 @@ Partial Public Class SerialPort
 
 
         ' The current gain goes back where it was read, image bytes 203 and 204.
-        matched = WriteLowByte50(203, gain \ 256, 5)
-        matched = WriteLowByte50(204, gain Mod 256, 5)
+        WriteLowByte50(203, gain \ 256, 5)
+        WriteLowByte50(204, gain Mod 256, 5)
 
-        matched = WriteLowByte50(203, gain \ 256, 5)
-        matched = WriteLowByte50(204, gain Mod 256, 5)
+        WriteLowByte50(203, gain \ 256, 5)
+        WriteLowByte50(204, gain Mod 256, 5)
 
         RefishBQ2084()
         Thread.Sleep(1000)

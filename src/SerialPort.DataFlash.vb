@@ -73,23 +73,22 @@ Partial Public Class SerialPort
                 cmd(i + 3) = Val("&H" & ReadEEData((WrCmd - 96) * 16 + i))
             End If
         Next
-        Dim st As String
         If Not Me.Write(cmd, 5) = Buffer.Ined Then
             If Not Me.Write(cmd, 5) = Buffer.Ined Then
                 If Not Me.Write(cmd, 5) = Buffer.Ined Then
                     ' Status word 47 is read on every path and its value is discarded.
-                    st = ReadSMBusWord(47, False)
+                    ReadSMBusWord(47, False)
                     Return 2
                 Else
-                    st = ReadSMBusWord(47, False)
+                    ReadSMBusWord(47, False)
                     Return 1
                 End If
             Else
-                st = ReadSMBusWord(47, False)
+                ReadSMBusWord(47, False)
                 Return 1
             End If
         Else
-            st = ReadSMBusWord(47, False)
+            ReadSMBusWord(47, False)
             Return 1
         End If
     End Function
@@ -102,7 +101,6 @@ Partial Public Class SerialPort
     ''' read looks like zeros.
     ''' </summary>
     Public Function Read16BEE(ByVal Cmd As Byte, Optional ByVal Ilen As Integer = 15) As String()
-        Dim Ra As String
         Dim Le() As String
         Dim iRet As Boolean
         ReDim Le(Ilen)
@@ -172,13 +170,12 @@ Partial Public Class SerialPort
             Next
         End If
         ReadDataLength = 0
-        Ra = ReadSMBusWord(47, True)
+        ReadSMBusWord(47, True)
         Return Le
     End Function
 
 
     Public Function Read64BEE(ByVal Cmd As Byte, Optional ByVal Ilen As UShort = 63) As String()
-        Dim Ra As String
         Dim Le() As String
         Dim iRet As Boolean
         ReDim Le(Ilen)
@@ -207,13 +204,12 @@ Partial Public Class SerialPort
             Next
         End If
         ReadDataLength = 0
-        Ra = ReadSMBusWord(47, True)
+        ReadSMBusWord(47, True)
         Return Le
     End Function
 
 
     Public Function ReadClassIDEE(ByVal ClassID As Byte, ByVal ReadCmd As Byte, ByVal iLen As UShort) As String
-        Dim Ra As String
         Dim iRet As Boolean
         ' Selects ClassID first and tries once more if that write fails.
         If WriteSMBusWord(&H77, ClassID, 0, 5) = False Then
@@ -251,7 +247,7 @@ Partial Public Class SerialPort
             Next
         End If
         ReadDataLength = 0
-        Ra = ReadSMBusWord(47, True)
+        ReadSMBusWord(47, True)
         Return Lesb.ToString
     End Function
 #End Region
@@ -392,8 +388,8 @@ Partial Public Class SerialPort
     ''' Returns PFMode after the writes, so True means the flag is still set.
     ''' </summary>
     Public Function ClearPFFlag() As Boolean
-        Dim iRet As Boolean = Me.WriteSMBusWord(0, &H73, &H26, 5)
-        iRet = Me.WriteSMBusWord(0, &H12, &H17, 5)
+        Me.WriteSMBusWord(0, &H73, &H26, 5)
+        Me.WriteSMBusWord(0, &H12, &H17, 5)
         Application.DoEvents()
         Return Me.PFMode
     End Function
@@ -401,8 +397,8 @@ Partial Public Class SerialPort
     Public Function GetStatusZ8x() As String
         Try
             ' The command is sent twice before reading word 0.
-            Dim iRet As Boolean = Me.WriteSMBusWord(0, &H54, 0, 5)
-            iRet = Me.WriteSMBusWord(0, &H54, 0, 5)
+            Me.WriteSMBusWord(0, &H54, 0, 5)
+            Me.WriteSMBusWord(0, &H54, 0, 5)
             Application.DoEvents()
             Dim st As String = Me.ReadSMBusWord(0, True)
             Return HexToBit(st)
@@ -437,7 +433,7 @@ Partial Public Class SerialPort
             Reset(2084)
             Reset(2084)
         End If
-        Dim Ra As Boolean = UnSealBQ2084()
+        UnSealBQ2084()
         Return True
     End Function
 

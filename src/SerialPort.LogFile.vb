@@ -18,7 +18,6 @@ Partial Public Class SerialPort
         Dim DATAs As Integer
 
         Dim ret As Integer
-        Dim maxs As Integer, min As Integer
 
         ' When the file is missing, only the warning at the end runs, and TV, EE and the grids
         ' keep their earlier contents.

@@ -8,10 +8,8 @@ Partial Public Class SerialPort
         Get
             Dim left As Integer
             Dim right As Integer
-            Dim length As Integer
             left = InStr(Strss, "[") + 1
             right = InStr(Strss, "~") + 1
-            length = Strss.Length
             If left > 1 Then
                 Return Mid(Strss, left, right - left - 1)
             Else

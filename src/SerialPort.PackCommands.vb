@@ -18,7 +18,6 @@ Partial Public Class SerialPort
                 Return False
             End If
 
-            Dim x As Boolean
             Dim B As Integer, A As Integer, Rc As Integer
 
             Dim vx As Double, vnow As Integer
@@ -55,11 +54,11 @@ Partial Public Class SerialPort
 
 
             ' Word values go low byte first, then high byte: 1100 is sent as 76 and 4.
-            x = WriteSMBusWord(12, Emax Mod 256, (Emax \ 256), 5)
+            WriteSMBusWord(12, Emax Mod 256, (Emax \ 256), 5)
             Application.DoEvents()
 
             ' Index 1 writes register 77; any other Index writes register 78.
-            x = WriteSMBusWord(IIf(Index = 1, 77, 78), vx Mod 256, (vx \ 256), 5)
+            WriteSMBusWord(IIf(Index = 1, 77, 78), vx Mod 256, (vx \ 256), 5)
             Application.DoEvents()
 
             B = Val(ReadSMBusWord(12, False))
@@ -70,9 +69,9 @@ Partial Public Class SerialPort
                 Return True
             End If
 
-            x = WriteSMBusWord(12, Emax Mod 256, (Emax \ 256), 5)
+            WriteSMBusWord(12, Emax Mod 256, (Emax \ 256), 5)
             Application.DoEvents()
-            x = WriteSMBusWord(IIf(Index = 1, 77, 78), vx Mod 256, (vx \ 256), 5)
+            WriteSMBusWord(IIf(Index = 1, 77, 78), vx Mod 256, (vx \ 256), 5)
             B = Val(ReadSMBusWord(12, False))
             A = Val(ReadSMBusWord(13, False))
             If ((B = Emax) And ((A <= RMax) And (A >= RMin))) Then
@@ -286,7 +285,7 @@ Partial Public Class SerialPort
 
     Public Function SubReadPack(ByRef DataGridView4 As DataGridView, ByVal k As Integer, Optional ByVal Re1 As UInt16 = 0) As String
         SubReadPack = Nothing
-        Dim y As String, ft As Int64
+        Dim ft As Int64
 
         Select Case k
             Case 0		'GS
@@ -421,7 +420,7 @@ Partial Public Class SerialPort
             Case 20		'Serial Number
                 System.Threading.Thread.Sleep(100)
                 Application.DoEvents()
-                y = ReadSMBusWord(47, True)
+                ReadSMBusWord(47, True)
                 SubReadPack = ReadSMBusWord(20, False)
                 NowBl = False
                 NowIC = 0

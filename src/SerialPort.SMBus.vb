@@ -138,8 +138,8 @@ Partial Public Class SerialPort
     Public Function RSOC90() As Boolean
         ' Register 0x0F is written twice. The result is True only when register 0x0D reads above
         ' 90.
-        Dim Bl As Boolean = WriteSMBusWord(&HF, 25, 200)
-        Bl = WriteSMBusWord(&HF, 25, 200)
+        WriteSMBusWord(&HF, 25, 200)
+        WriteSMBusWord(&HF, 25, 200)
         If CDbl(ReadSMBusWord(&HD)) > 90 Then
             Return True
         End If
@@ -164,12 +164,12 @@ Partial Public Class SerialPort
         C += 500
 
         'Write821C60Command
-        Dim Bl As Boolean = Set821Mos(Mos.ChgMosOn)
-        Bl = Set821Mos(Mos.ChgMosOn)
-        Bl = Write821C60Command(Function821CurrentVoltage.ChargeVoltage, v)
-        Bl = Write821C60Command(Function821CurrentVoltage.ChargeCurrent, C)
-        Bl = Write821C60Command(Function821CurrentVoltage.ChargeVoltage, v)
-        Bl = Write821C60Command(Function821CurrentVoltage.ChargeCurrent, C)
+        Set821Mos(Mos.ChgMosOn)
+        Set821Mos(Mos.ChgMosOn)
+        Write821C60Command(Function821CurrentVoltage.ChargeVoltage, v)
+        Write821C60Command(Function821CurrentVoltage.ChargeCurrent, C)
+        Write821C60Command(Function821CurrentVoltage.ChargeVoltage, v)
+        Write821C60Command(Function821CurrentVoltage.ChargeCurrent, C)
         Thread.Sleep(300)
         Application.DoEvents()
 
@@ -184,7 +184,7 @@ Partial Public Class SerialPort
             ' Pass requires current to latch at 200 or more on an earlier pass, then the gauge
             ' current to fall below 100.
             If Bl10 And iTsmCurr < 100 Then
-                Bl = Set821Mos(Mos.ChgMosOff)
+                Set821Mos(Mos.ChgMosOff)
                 Return True
             End If
 
@@ -195,8 +195,8 @@ Partial Public Class SerialPort
             If (iCurrent >= 200 Or iTsmCurr >= 200) And (Bl10 = False) Then
                 Bl10 = True
             Else
-                Bl = Write821C60Command(Function821CurrentVoltage.ChargeVoltage, v)
-                Bl = Write821C60Command(Function821CurrentVoltage.ChargeCurrent, C)
+                Write821C60Command(Function821CurrentVoltage.ChargeVoltage, v)
+                Write821C60Command(Function821CurrentVoltage.ChargeCurrent, C)
             End If
 
             Thread.Sleep(200)
@@ -208,14 +208,14 @@ Partial Public Class SerialPort
         ' raised setpoint. For example, with C = 3500, 2500 or more records OCCP; a lower reading
         ' returns False with no code.
         If iTsmCurr >= (C - 1000) Then
-            Dim State As Integer = Val(ReadSMBusWord(9))
+            ReadSMBusWord(9)
 
             ' The code prefix marks the station mode: F, M, S, or Q when none match.
             sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
             sbErrCode.Append(ErrCodeString.GetTestErrCode(Global.Micro.ErrCode.TestItem.OCCP))
         End If
 
-        Bl = Set821Mos(Mos.ChgMosOff)
+        Set821Mos(Mos.ChgMosOff)
         Return False
     End Function
 
@@ -232,11 +232,11 @@ Partial Public Class SerialPort
     ''' 2017.05.08 加判断标志
     ''' </remarks>
     Public Function RunOCP(ByRef CurrText As TextBox, V As Integer, C1 As Integer, C2 As Integer, Optional Check00 As Boolean = True) As Boolean
-        Dim Bl As Boolean = Set821Mos(Mos.DisChargeMosOn)
-        Bl = Set821Mos(Mos.DisChargeMosOn)
-        Bl = Write821C60Command(Function821CurrentVoltage.DisChargeVoltage, V)
-        Bl = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, C1)
-        Bl = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, C1)
+        Set821Mos(Mos.DisChargeMosOn)
+        Set821Mos(Mos.DisChargeMosOn)
+        Write821C60Command(Function821CurrentVoltage.DisChargeVoltage, V)
+        Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, C1)
+        Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, C1)
         Thread.Sleep(200)
         Application.DoEvents()
 
@@ -264,7 +264,7 @@ Partial Public Class SerialPort
                     sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                     sbErrCode.Append(ErrCodeString.GetTestErrCode(Global.Micro.ErrCode.TestItem.OCP1))
 
-                    Bl = Set821Mos(Mos.DisChargeMosOff)
+                    Set821Mos(Mos.DisChargeMosOff)
                     Return False
                 End If
             End If
@@ -275,13 +275,13 @@ Partial Public Class SerialPort
                 sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                 sbErrCode.Append(ErrCodeString.GetTestErrCode(Global.Micro.ErrCode.TestItem.OCP1))
 
-                Bl = Set821Mos(Mos.DisChargeMosOff)
+                Set821Mos(Mos.DisChargeMosOff)
                 Return False
             End If
         Next
 
-        Bl = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, C2)
-        Bl = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, C2)
+        Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, C2)
+        Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, C2)
         Thread.Sleep(300)
         Application.DoEvents()
 
@@ -315,15 +315,15 @@ Partial Public Class SerialPort
             ' The C2 setpoint is re-sent only in the first three passes, and only while current
             ' has not yet reached 100.
             If I3 < 3 And Result = False Then
-                Bl = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, C2)
-                Bl = Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, C2)
+                Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, C2)
+                Write821C60Command(Function821CurrentVoltage.DisChargeCurrent, C2)
             End If
 
             If I3 = 19 Then
                 sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                 sbErrCode.Append(ErrCodeString.GetTestErrCode(Global.Micro.ErrCode.TestItem.OCP2))
 
-                Bl = Set821Mos(Mos.DisChargeMosOff)
+                Set821Mos(Mos.DisChargeMosOff)
                 Return False
             End If
             I3 += 1
@@ -358,14 +358,14 @@ Partial Public Class SerialPort
                 sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
                 sbErrCode.Append(ErrCodeString.GetTestErrCode(Global.Micro.ErrCode.TestItem.OCP2))
 
-                Bl = Set821Mos(Mos.DisChargeMosOff)
+                Set821Mos(Mos.DisChargeMosOff)
                 Return False
             End If
             I4 += 1
         Loop Until I4 > 4
 
 
-        Bl = Set821Mos(Mos.DisChargeMosOff)
+        Set821Mos(Mos.DisChargeMosOff)
         Return True
     End Function
 

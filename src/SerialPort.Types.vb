@@ -10,10 +10,9 @@ Partial Public Class SerialPort
     Public ErrCodeString As New ErrCode()
 
     Public Sub WriteBackBlockDataACPresentsignalSleepTimeMiscConfig(ByVal EE() As String)
-        Dim r As UInt16 = 0
-        r = Me.Write64BEE(116)
-        r = Me.Write64BEE(123)
-        r = Me.Write64BEE(125)
+        Me.Write64BEE(116)
+        Me.Write64BEE(123)
+        Me.Write64BEE(125)
     End Sub
 
     ''' <summary>

@@ -329,7 +329,7 @@ Partial Public Class SerialPort
             Times += 1
         Loop Until bR = Buffer.Ined Or Times >= 3
 
-        Dim b As String = ReadSMBusBlock(&H72, 20, True)
+        ReadSMBusBlock(&H72, 20, True)
         Return bR = Buffer.Ined
     End Function
 
