@@ -22,7 +22,7 @@ Partial Public Class SerialPort
             boolReturn = True
             ' The reading is bytes 3 and 4 of the reply, low byte first. For example, 0x10 and
             ' 0x27 give 39*256+16 = 10000.
-            If Write("CC-60-10-0-0-0", 5) = SerialPort.Buffer.Ined Then       '檢測AT標準
+            If Write(Command.Read821ATValue, 5) = SerialPort.Buffer.Ined Then       '檢測AT標準
                 buffer = Respone
                 atnow = Val(buffer(4)) * 256 + buffer(3)        '得到AT的測試溫度
                 tBox.Text = atnow                               '將AT的測試溫度顯示在文本框內
@@ -30,7 +30,7 @@ Partial Public Class SerialPort
                 ' An out-of-range first reading gets one immediate re-read before this try is
                 ' judged.
                 If Not (Val(atnow) >= ATMin And Val(atnow) <= ATMax) Or Val(atnow) < 10 Or Val(atnow) > 65535 Then ' 在10~65535之間,在公溫±3內
-                    If Write("CC-60-10-0-0-0", 5) = SerialPort.Buffer.Ined Then
+                    If Write(Command.Read821ATValue, 5) = SerialPort.Buffer.Ined Then
                         buffer = Respone
                         atnow = Val(buffer(4)) * 256 + buffer(3)
                     End If
@@ -89,11 +89,11 @@ Partial Public Class SerialPort
         If atf Then
             For kt = 0 To 2           '每膀鄅測試3次
                 booleanReturn = True
-                If Write("CC-60-10-0-0-0", 5) = SerialPort.Buffer.Ined Then       '檢測AT標準
+                If Write(Command.Read821ATValue, 5) = SerialPort.Buffer.Ined Then       '檢測AT標準
                     buffer = Respone
                     atnow = Val(buffer(4)) * 256 + buffer(3)        '得到AT的測試溫度
                     If Not (Val(atnow) >= ATMin And Val(atnow) <= ATMax) Or Val(atnow) < 10 Or Val(atnow) > 65535 Then ' 在10~65535之間,在公溫±3內
-                        If Write("CC-60-10-0-0-0", 5) = SerialPort.Buffer.Ined Then
+                        If Write(Command.Read821ATValue, 5) = SerialPort.Buffer.Ined Then
                             buffer = Respone
                             atnow = Val(buffer(4)) * 256 + buffer(3)
                         End If
@@ -137,7 +137,7 @@ Partial Public Class SerialPort
         If idf Then
             For kt = 0 To 2           '每膀鄅測試3次
                 booleanReturn = True
-                If Write("CC-60-13-0-0-0", 5) = SerialPort.Buffer.Ined Then       '測試ID
+                If Write(Command.Read821IDValue, 5) = SerialPort.Buffer.Ined Then       '測試ID
                     ' The reply is taken 100 ms after the ID command is accepted.
                     Thread.Sleep(100)
                     buffer = Respone
@@ -190,12 +190,12 @@ Partial Public Class SerialPort
             Application.DoEvents()
             ' The command is sent twice. Only the first result is kept in bf, and a third send
             ' happens only if the first failed.
-            Dim bf As SerialPort.Buffer = Write("CC-60-15-0-0-0", 5)
+            Dim bf As SerialPort.Buffer = Write(Command.Read821VoltageValue, 5)
             Thread.Sleep(100)
-            Write("CC-60-15-0-0-0", 5)
+            Write(Command.Read821VoltageValue, 5)
             Thread.Sleep(100)
             If Not bf Then
-                bf = Write("CC-60-15-0-0-0", 5)
+                bf = Write(Command.Read821VoltageValue, 5)
             End If
 
             buffer = Respone
@@ -216,7 +216,7 @@ Partial Public Class SerialPort
                 ' A mismatch gets one full re-measure, 500 ms later, before it counts.
                 Thread.Sleep(500)
                 Application.DoEvents()
-                bf = Write("CC-60-15-0-0-0", 5)
+                bf = Write(Command.Read821VoltageValue, 5)
                 buffer = Respone
                 sVolt = Val(buffer(4)) * 256 + buffer(3)
                 sGauge = ReadSMBusWord(9, False)
@@ -249,7 +249,7 @@ Partial Public Class SerialPort
 
         ' Reply bytes from index 4 onward are read as single characters, and the text only has to
         ' contain FW.
-        If Write("CC-60-0-0-0-0", 10) = Buffer.Ined Then '檢測軟件版本
+        If Write(Command.Read821FW, 10) = Buffer.Ined Then '檢測軟件版本
             Dim A() As Byte = Respone
             Dim B As String
             ' A missing reply, or one of four bytes or fewer, fails without comparing.
@@ -285,12 +285,12 @@ Partial Public Class SerialPort
                     kt = kt + 1
                 Loop Until RSOC90() Or kt >= 3
                 ' The Reset calls are skipped in Final mode.
-                If FormAtMode <> Mode.Final Then Reset(2084)
+                If FormAtMode <> Mode.Final Then Reset(bq._84)
 
                 If MsgBox("請將按下端口" & GetComName() & "  的LED燈,并檢查是否OK！", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                     If FormAtMode <> Mode.Final Then
-                        Reset(2084)
-                        Reset(2084)
+                        Reset(bq._84)
+                        Reset(bq._84)
                     End If
                     Thread.Sleep(1500)
                     Application.DoEvents()
@@ -365,7 +365,7 @@ Partial Public Class SerialPort
             Return (TempPut / 10 - 273)
         Else
             sbErrCode.Append(IIf(FormAtMode = Mode.Final, "F", IIf(FormAtMode = Mode.Middle, "M", IIf(FormAtMode = Mode.Sorting, "S", "Q"))))
-            sbErrCode.Append("8109,")
+            sbErrCode.Append(ErrCodeString.GetTestErrCode(Micro.ErrCode.TestItem.Temperature))
             ' On failure, ATMin and ATMax keep their old values.
             Return OldTemp
         End If

@@ -32,7 +32,7 @@ Partial Public Class SerialPort
                 gaugeVoltage = ReadSMBusWord(9, False)
 
                 answerVoltage = 0
-                If Write("CC-60-15-0-0-0", 5) = Buffer.Ined Then
+                If Write(Command.Read821VoltageValue, 5) = Buffer.Ined Then
                     If Respone IsNot Nothing AndAlso Respone.Length > 3 Then
 
                         ' The 16-bit value is little-endian: byte 3 is low, byte 4 is high.
@@ -133,7 +133,7 @@ Partial Public Class SerialPort
 
     Public Function Read821Value(ByVal add As Byte) As Integer
 
-        If Write(String.Format("CC-80-{0}-0-00-00", add.ToString("X2")), 5) = Buffer.Ined Then
+        If Write(String.Format(Command.Read821Value, add.ToString("X2")), 5) = Buffer.Ined Then
 
 
             If Respone IsNot Nothing Then
@@ -159,21 +159,21 @@ Partial Public Class SerialPort
         Dim CommandString As String = Nothing
         Select Case Status
             Case Mos.BIMosOff
-                CommandString = ("CC-60-19-00-00-00")
+                CommandString = Command.Set821BIMosOFF
             Case Mos.BIMosOn
-                CommandString = ("CC-60-19-01-00-00")
+                CommandString = Command.Set821BIMosOn
             Case Mos.ChgMosOff
                 ' For the charge (18) and discharge (17) switches, byte 01 means off and 00 means
                 ' on. The BI switch (19) uses the opposite, 00 off and 01 on.
-                CommandString = ("CC-60-18-01-00-00")
+                CommandString = Command.Set821ChargeMosOFF
 
             Case Mos.ChgMosOn
-                CommandString = ("CC-60-18-00-00-00")
+                CommandString = Command.Set821ChargeMosOn
             Case Mos.DisChargeMosOff
-                CommandString = ("CC-60-17-01-00-00")
+                CommandString = Command.Set821DisChargeMosOFF
 
             Case Mos.DisChargeMosOn
-                CommandString = ("CC-60-17-00-00-00")
+                CommandString = Command.Set821DisChargeMosOn
 
         End Select
 
@@ -189,13 +189,13 @@ Partial Public Class SerialPort
         Dim CommandString As String = Nothing
         Select Case Status
             Case Function821CurrentVoltage.ChargeCurrent
-                CommandString = ("CC-60-0D-{0}-{1}-0")
+                CommandString = Command.Set821ChargeCurrent
             Case Function821CurrentVoltage.ChargeVoltage
-                CommandString = ("CC-60-0C-{0}-{1}-0")
+                CommandString = Command.Set821ChargeVoltage
             Case Function821CurrentVoltage.DisChargeCurrent
-                CommandString = ("CC-60-0F-{0}-{1}-0")
+                CommandString = Command.Set821DisChargeCurrent
             Case Function821CurrentVoltage.DisChargeVoltage
-                CommandString = ("CC-60-0E-{0}-{1}-0")
+                CommandString = Command.Set821DisChargeVoltage
 
         End Select
 
@@ -212,7 +212,7 @@ Partial Public Class SerialPort
 #Region "819Command"
     Public Function OCCP8051(ByVal sTime As Byte) As Boolean
 
-        If Write(String.Format("CC-60-1A-{0}-0-0", sTime.ToString("x2")), 5) = Buffer.Ined Then
+        If Write(String.Format(Command.OCCP8051, sTime.ToString("x2")), 5) = Buffer.Ined Then
 
             Dim timeup As Boolean
             Dim answerArray As Byte() = Respone
@@ -244,7 +244,7 @@ Partial Public Class SerialPort
 
     Public Function OCP8051(ByVal sTime As Byte) As Boolean
 
-        If Write(String.Format("CC-60-16-{0}-0-0", sTime.ToString("x2")), 5) = Buffer.Ined Then
+        If Write(String.Format(Command.OCP8051, sTime.ToString("x2")), 5) = Buffer.Ined Then
 
             Dim timeup As Boolean
             Dim answerArray As Byte() = Respone
@@ -280,7 +280,7 @@ Partial Public Class SerialPort
         ' Run = False skips the test and counts as a pass.
         If Run = False Then Return True
 
-        Write("CC-60-1B-01-00-00", 5)
+        Write(Command.Read821DataVoltage, 5)
         Threading.Thread.Sleep(50)
 
         Dim answerArray As Byte() = Respone
@@ -291,7 +291,7 @@ Partial Public Class SerialPort
                 Dim n1 As Integer = answerArray(4) * 256 + answerArray(3)
 
 
-                Write("CC-60-1C-01-00-00", 5)
+                Write(Command.Read821ClockVoltage, 5)
                 Threading.Thread.Sleep(50)
                 answerArray = Respone
                 If answerArray IsNot Nothing Then
@@ -453,7 +453,7 @@ Partial Public Class SerialPort
         ' Any nonzero calibration result records DISCHARGECURRENTMEASURE and fails the step.
         If Not CH And CalibDisChargeCurrent Then
             Select Case bqtype
-                Case 2084
+                Case bq._84
                     Dim retCurrent As UInt16 = CalibCurrentBQ2084(Math.Abs(MaxCurr - MinCurr) / 2)
                     If retCurrent Then
 
@@ -635,7 +635,7 @@ Partial Public Class SerialPort
         Dim gaugeVoltage, firstReading As Integer
         gaugeVoltage = ReadSMBusWord(9, False)
 
-        Write("CC-60-15-0-0-0", 5)
+        Write(Command.Read821VoltageValue, 5)
         If Respone IsNot Nothing AndAlso Respone.Length > 3 Then
             answerVoltagePackAdc = Respone(4) * 256 + Respone(3)
         End If
@@ -664,7 +664,7 @@ Partial Public Class SerialPort
         If answerVoltagePackAdc < 1000 Then
 
             For iOK = 0 To 7
-                Write("CC-60-15-0-0-0", 5)
+                Write(Command.Read821VoltageValue, 5)
                 If Respone IsNot Nothing AndAlso Respone.Length > 3 Then
                     answerVoltagePackAdc = Respone(4) * 256 + Respone(3)
                 End If
@@ -730,7 +730,7 @@ Partial Public Class SerialPort
         Dim i As UInt16 = 0
         Do
             gaugeVoltage = ReadSMBusWord(9, False)
-            Write("CC-60-15-0-0-0", 5)
+            Write(Command.Read821VoltageValue, 5)
 
             If Respone IsNot Nothing Then
                 If Respone.Length > 3 Then

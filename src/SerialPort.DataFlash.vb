@@ -107,7 +107,7 @@ Partial Public Class SerialPort
         ' ReadDataLength sets how many bytes Write waits for. It is cleared before return so
         ' later commands are not affected.
         ReadDataLength = Ilen + 5
-        iRet = Me.Write(String.Format("AA-30-{0}-0-0-0", Cmd.ToString("X2")), Ilen + 5)
+        iRet = Me.Write(String.Format(Command.ReadSMBusBlock, Cmd.ToString("X2")), Ilen + 5)
         If iRet Then
             Thread.Sleep(50)
             Application.DoEvents()
@@ -180,7 +180,7 @@ Partial Public Class SerialPort
         Dim iRet As Boolean
         ReDim Le(Ilen)
         ReadDataLength = Ilen + 5
-        iRet = Me.Write(String.Format("AA-30-{0}-0-0-0", Cmd.ToString("X2")), Ilen + 5)
+        iRet = Me.Write(String.Format(Command.ReadSMBusBlock, Cmd.ToString("X2")), Ilen + 5)
         ' Unlike Read16BEE, a short reply is not completed from the port and gives all "00".
         If iRet Then
             If Me.Respone IsNot Nothing Then
@@ -220,7 +220,7 @@ Partial Public Class SerialPort
         ' iLen = 1 gives "1A,2B,".
         Dim Lesb As New StringBuilder("", 50)
         ReadDataLength = iLen + 5
-        iRet = Me.Write(String.Format("AA-30-{0}-0-0-0", ReadCmd.ToString("X2")), iLen + 5)
+        iRet = Me.Write(String.Format(Command.ReadSMBusBlock, ReadCmd.ToString("X2")), iLen + 5)
         If iRet Then
             If Me.Respone IsNot Nothing Then
                 If Me.Respone.Length = iLen + 6 Then
@@ -430,8 +430,8 @@ Partial Public Class SerialPort
     ''' </summary>
     Public Function RefishBQ2084() As Boolean
         If Not Me.FormAtMode = Mode.Final Then
-            Reset(2084)
-            Reset(2084)
+            Reset(bq._84)
+            Reset(bq._84)
         End If
         UnSealBQ2084()
         Return True
@@ -439,7 +439,7 @@ Partial Public Class SerialPort
 
     Public Function SealH00062B() As Boolean
         Try
-            If Me.Write("AA-60-00-2B-06-00", 5) = Buffer.Ined Then Return True Else Return False
+            If Me.Write(Command.SealBQ00, 5) = Buffer.Ined Then Return True Else Return False
         Catch ex As Exception
             CreateError(Err.Number, "Seal00062B", ex.ToString, False)
             Return False
@@ -448,7 +448,7 @@ Partial Public Class SerialPort
 
     Public Function SealH57062B() As Boolean
         Try
-            If Me.Write("AA-60-57-2B-06-00", 5) = Buffer.Ined Then Return True Else Return False
+            If Me.Write(Command.SealBQ57, 5) = Buffer.Ined Then Return True Else Return False
         Catch ex As Exception
             CreateError(Err.Number, "Seal57062B", ex.ToString, False)
             Return False
@@ -539,7 +539,7 @@ Partial Public Class SerialPort
     Public Function Reset(ByVal bqtype As Long) As Boolean
         Try
             Select Case bqtype
-                Case 2084
+                Case bq._84
                     ' Two passes; the second returns True.
                     For x As Integer = 0 To 1
                         Me.WriteSMBusWord(&H0, &H53, &H6, 5)
@@ -548,7 +548,7 @@ Partial Public Class SerialPort
                         Application.DoEvents()
                         If x = 1 Then Return True
                     Next
-                Case 20889
+                Case bq._889
                     ' Stops early only when a retry after a failed write succeeds.
                     For x As Integer = 0 To 1
                         If Not Me.WriteSMBusWord(&H57, &H90, &H0, 5) Then

@@ -146,14 +146,14 @@ Partial Public Class SerialPort
     ''' </summary>
     Public Sub BIOn()
         '6-8,out32
-        If Write("CC-60-19-01-00-00", &H5) <> Buffer.Ined Then
-            Write("CC-60-19-01-00-00", &H5)
+        If Write(Command.Set821BIMosOn, &H5) <> Buffer.Ined Then
+            Write(Command.Set821BIMosOn, &H5)
         End If
     End Sub
     Public Sub BIOff()
         '6-8,out32
-        If Write("CC-60-19-00-00-00", &H5) <> Buffer.Ined Then
-            Write("CC-60-19-00-00-00", &H5)
+        If Write(Command.Set821BIMosOFF, &H5) <> Buffer.Ined Then
+            Write(Command.Set821BIMosOFF, &H5)
         End If
     End Sub
 

@@ -14,7 +14,7 @@ Partial Public Class SerialPort
 
         Try
             If RMax = RMin Then
-                CreateError(&H13A87, "WriteRC", "比对档RC参数值错误,导致数学运算移位,除以0", False)
+                CreateError(80519, "WriteRC", "比对档RC参数值错误,导致数学运算移位,除以0", False)
                 Return False
             End If
 

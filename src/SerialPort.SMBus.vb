@@ -374,7 +374,7 @@ Partial Public Class SerialPort
 #Region "Write-Read"
 
     Public Function ReadSMBusWord(ByVal add As Byte, Optional ByVal bHex As Boolean = False) As String
-        Select Case Write(String.Format("AA-20-{0}-0-0-0", add.ToString("X2")), 5)
+        Select Case Write(String.Format(Command.ReadSMBusWord, add.ToString("X2")), 5)
             Case Buffer.Ined
                 ' Returns Nothing on no reply or a short reply. Callers in this class read that as
                 ' zero and retry once.
@@ -401,7 +401,7 @@ Partial Public Class SerialPort
     End Function
     Public Function ReadSMBusBlock(ByVal add As Byte, ByVal iReceivedBytesThreshold As Integer, Optional Strb As Boolean = True) As String
         Try
-            Select Case Write(String.Format("AA-30-{0}-0-0-0", add.ToString("X2")), iReceivedBytesThreshold)
+            Select Case Write(String.Format(Command.ReadSMBusBlock, add.ToString("X2")), iReceivedBytesThreshold)
                 Case Buffer.Ined
                     If Not Respone Is Nothing Then
                         If Respone.Length >= 4 Then
@@ -440,7 +440,7 @@ Partial Public Class SerialPort
     End Function
     Public Function WriteSMBusWord(ByVal add As Byte, ByVal li As Byte, ByVal hi As Byte, Optional ByVal iReceivedBytesThreshold As Integer = 5) As Boolean
         Try
-            Select Case Write(String.Format("AA-60-{0}-{1}-{2}-0", add.ToString("X2"), li.ToString("X2"), hi.ToString("X2")), 5)
+            Select Case Write(String.Format(Command.WritedSMBusWord, add.ToString("X2"), li.ToString("X2"), hi.ToString("X2")), 5)
                 Case Buffer.Ined
                     If Not Respone Is Nothing Then
                         ' Success only needs the reply to echo AA 60. The data itself is not
@@ -463,7 +463,7 @@ Partial Public Class SerialPort
     End Function
     Public Function WriteLowByte50(ByVal add As Byte, ByVal li As Byte, Optional ByVal iReceivedBytesThreshold As Integer = 5) As Boolean
         ' The device byte is fixed at 50, and add is the register within it.
-        Select Case Write(String.Format("AA-60-50-{0}-{1}-0", add.ToString("X2"), li.ToString("X2")), 5)
+        Select Case Write(String.Format(Command.WriteEE00To255, add.ToString("X2"), li.ToString("X2")), 5)
             Case Buffer.Ined
                 ' Pause after each reply before the next command is sent.
                 Thread.Sleep(50)
@@ -511,7 +511,7 @@ Partial Public Class SerialPort
     End Function
 
     Public Function OnLineFinal(cmd As Byte, ByRef VoBox As TextBox) As Connection
-        If Write(String.Format("AA-20-{0}-0-0-0", cmd.ToString("X2")), 5) Then
+        If Write(String.Format(Command.ReadSMBusWord, cmd.ToString("X2")), 5) Then
             If Not Respone Is Nothing Then
                 If Respone.Length > 3 Then
                     ' The reply must echo AA, 20 and the command byte. Any other header is
@@ -537,7 +537,7 @@ Partial Public Class SerialPort
         ' Errors such as a short reply are skipped rather than raised.
         On Error Resume Next
         If atf Then
-            If Write("CC-60-10-00-00", 5) = Buffer.Ined Then
+            If Write(Command.MeasePackAT, 5) = Buffer.Ined Then
                 Dim Res As Byte() = Respone
                 Dim Reading As String = Val(Res(4)) * 256 + Res(3)
                 VoBox.Text = Reading
@@ -553,7 +553,7 @@ Partial Public Class SerialPort
         End If
         ' Reached only when atf is False, because the atf branch always returns.
         If idf Then
-            If Write("CC-60-13-0-0-0", 5) = Buffer.Ined Then
+            If Write(Command.Read821IDValue, 5) = Buffer.Ined Then
                 Dim Res As Byte() = Respone
                 Dim Reading As String = Val(Res(4)) * 256 + Res(3)
                 ' In this branch the box is updated only for an in-range reading.

@@ -216,18 +216,17 @@ Partial Public Class SerialPort
             tol = Val(SetV) Mod 256
             ten = Val(SetV) \ 256
             ' On the OCP path the voltage goes to B2 (low) and B3 (high), and the current to B4
-            ' (low) and B5 (high). The format text matches Command.Write821EEC50, so change both
-            ' together.
-            Me.Write(String.Format("CC-50-{0}-{1}-0-0", "B2", tol.ToString("X2")), 5)
+            ' (low) and B5 (high).
+            Me.Write(String.Format(Command.Write821EEC50, "B2", tol.ToString("X2")), 5)
             ' The 50 ms pauses run on the calling thread, so one call blocks for at least 150 ms.
             Threading.Thread.Sleep(50)
-            Me.Write(String.Format("CC-50-{0}-{1}-0-0", "B3", ten.ToString("X2")), 5)
+            Me.Write(String.Format(Command.Write821EEC50, "B3", ten.ToString("X2")), 5)
             tol = Val(SetC) Mod 256
             ten = Val(SetC) \ 256
             Threading.Thread.Sleep(50)
-            Me.Write(String.Format("CC-50-{0}-{1}-0-0", "B4", tol.ToString("X2")), 5)
+            Me.Write(String.Format(Command.Write821EEC50, "B4", tol.ToString("X2")), 5)
             Threading.Thread.Sleep(50)
-            Me.Write(String.Format("CC-50-{0}-{1}-0-0", "B5", ten.ToString("X2")), 5)
+            Me.Write(String.Format(Command.Write821EEC50, "B5", ten.ToString("X2")), 5)
         Else
             Dim tol1, ten1 As Byte
             tol1 = 0
@@ -236,15 +235,15 @@ Partial Public Class SerialPort
             ten1 = Val(SetV) \ 256
             ' On this path the voltage goes to BC/BD and the current to BA/BB, so the current
             ' bytes sit below the voltage bytes, the reverse of the OCP layout.
-            Me.Write(String.Format("CC-50-{0}-{1}-0-0", "BC", tol1.ToString("X2")), 5)
+            Me.Write(String.Format(Command.Write821EEC50, "BC", tol1.ToString("X2")), 5)
             Threading.Thread.Sleep(50)
-            Me.Write(String.Format("CC-50-{0}-{1}-0-0", "BD", ten1.ToString("X2")), 5)
+            Me.Write(String.Format(Command.Write821EEC50, "BD", ten1.ToString("X2")), 5)
             tol1 = Val(SetC) Mod 256
             ten1 = Val(SetC) \ 256
             Threading.Thread.Sleep(50)
-            Me.Write(String.Format("CC-50-{0}-{1}-0-0", "BA", tol1.ToString("X2")), 5)
+            Me.Write(String.Format(Command.Write821EEC50, "BA", tol1.ToString("X2")), 5)
             Threading.Thread.Sleep(50)
-            Me.Write(String.Format("CC-50-{0}-{1}-0-0", "BB", ten1.ToString("X2")), 5)
+            Me.Write(String.Format(Command.Write821EEC50, "BB", ten1.ToString("X2")), 5)
         End If
     End Sub
 

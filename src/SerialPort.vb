@@ -476,14 +476,14 @@ Partial Public Class SerialPort
         End If
         Application.DoEvents()
         Dim bR As Byte()
-        Dim bf As Buffer = Write("CC-60-15-0-0-0", 5)
+        Dim bf As Buffer = Write(Command.Read821VoltageValue, 5)
         Thread.Sleep(100)
         ' The result of this second send is discarded. A third send happens only if the first one
         ' failed.
-        Write("CC-60-15-0-0-0", 5)
+        Write(Command.Read821VoltageValue, 5)
         Thread.Sleep(100)
         If Not bf Then
-            bf = Write("CC-60-15-0-0-0", 5)
+            bf = Write(Command.Read821VoltageValue, 5)
         End If
         bR = Respone
         ' The voltage is little-endian in reply bytes 3 and 4. For example, bR(3) = &H34 and bR(4)
@@ -503,7 +503,7 @@ Partial Public Class SerialPort
             End If
             Thread.Sleep(500)
             Application.DoEvents()
-            bf = Write("CC-60-15-0-0-0", 5)
+            bf = Write(Command.Read821VoltageValue, 5)
             bR = Respone
             sVolt = Val(bR(4)) * 256 + bR(3)
             sGauge = ReadSMBusWord(9, False)
@@ -537,7 +537,7 @@ Partial Public Class SerialPort
         ' the last attempt, so retries that later pass leave no code.
         Do
             TestID = True
-            If Write("CC-60-13-0-0-0", 5) = Buffer.Ined Then
+            If Write(Command.Read821IDValue, 5) = Buffer.Ined Then
                 Thread.Sleep(100)
                 Dim bR As Byte() = Respone
                 Dim sID As String = Val(bR(4)) * 256 + bR(3)
