@@ -24,7 +24,7 @@ Partial Public Class SerialPort
             ' 0x27 give 39*256+16 = 10000.
             If Write(Command.Read821ATValue, 5) = SerialPort.Buffer.Ined Then       '檢測AT標準
                 buffer = Respone
-                atnow = Val(buffer(4)) * 256 + buffer(3)        '得到AT的測試溫度
+                atnow = buffer(4) * 256 + buffer(3)        '得到AT的測試溫度
                 tBox.Text = atnow                               '將AT的測試溫度顯示在文本框內
 
                 ' An out-of-range first reading gets one immediate re-read before this try is
@@ -32,7 +32,7 @@ Partial Public Class SerialPort
                 If Not (Val(atnow) >= ATMin And Val(atnow) <= ATMax) Or Val(atnow) < 10 Or Val(atnow) > 65535 Then ' 在10~65535之間,在公溫±3內
                     If Write(Command.Read821ATValue, 5) = SerialPort.Buffer.Ined Then
                         buffer = Respone
-                        atnow = Val(buffer(4)) * 256 + buffer(3)
+                        atnow = buffer(4) * 256 + buffer(3)
                     End If
                 End If
 
@@ -91,11 +91,11 @@ Partial Public Class SerialPort
                 booleanReturn = True
                 If Write(Command.Read821ATValue, 5) = SerialPort.Buffer.Ined Then       '檢測AT標準
                     buffer = Respone
-                    atnow = Val(buffer(4)) * 256 + buffer(3)        '得到AT的測試溫度
+                    atnow = buffer(4) * 256 + buffer(3)        '得到AT的測試溫度
                     If Not (Val(atnow) >= ATMin And Val(atnow) <= ATMax) Or Val(atnow) < 10 Or Val(atnow) > 65535 Then ' 在10~65535之間,在公溫±3內
                         If Write(Command.Read821ATValue, 5) = SerialPort.Buffer.Ined Then
                             buffer = Respone
-                            atnow = Val(buffer(4)) * 256 + buffer(3)
+                            atnow = buffer(4) * 256 + buffer(3)
                         End If
                     End If
 
@@ -141,7 +141,7 @@ Partial Public Class SerialPort
                     ' The reply is taken 100 ms after the ID command is accepted.
                     Thread.Sleep(100)
                     buffer = Respone
-                    sID = Val(buffer(4)) * 256 + buffer(3)
+                    sID = buffer(4) * 256 + buffer(3)
                     If Val(sID) >= IDMin And Val(sID) <= IDMax Then
                     Else
                         booleanReturn = False
@@ -199,7 +199,7 @@ Partial Public Class SerialPort
             End If
 
             buffer = Respone
-            sVolt = Val(buffer(4)) * 256 + buffer(3)
+            sVolt = buffer(4) * 256 + buffer(3)
             Dim sGauge As String = Nothing
             ' If no send succeeded, sGauge stays Nothing and Val gives 0, so the difference is the
             ' whole fixture reading.
@@ -218,7 +218,7 @@ Partial Public Class SerialPort
                 Application.DoEvents()
                 bf = Write(Command.Read821VoltageValue, 5)
                 buffer = Respone
-                sVolt = Val(buffer(4)) * 256 + buffer(3)
+                sVolt = buffer(4) * 256 + buffer(3)
                 sGauge = ReadSMBusWord(9, False)
                 If Math.Abs(Val(sVolt) - Val(sGauge)) > OCV Then
                     ' Calibration is tried only for bq._84, only when enabled, and only when the
@@ -256,7 +256,7 @@ Partial Public Class SerialPort
             If A Is Nothing Then Return False
             If A.Length <= 3 Then Return False
             For KK As Integer = 4 To A.Length - 1
-                B = B & Chr(Val("&h" & Hex(A(KK))))
+                B = B & Chr(A(KK))
             Next
             If InStr(B, FW) Then
                 Return True

@@ -412,7 +412,7 @@ Partial Public Class SerialPort
                                     ' 4 to 3 plus that length. Strb selects characters or hex
                                     ' pairs.
                                     For I As Integer = 4 To Respone(3) + 3
-                                        sb.Append(Chr(Val("&h" & Respone(I).ToString("X2"))))
+                                        sb.Append(Chr(Respone(I)))
                                     Next
                                 Else
                                     For I As Integer = 4 To Respone(3) + 3
@@ -539,7 +539,7 @@ Partial Public Class SerialPort
         If atf Then
             If Write(Command.MeasePackAT, 5) = Buffer.Ined Then
                 Dim Res As Byte() = Respone
-                Dim Reading As String = Val(Res(4)) * 256 + Res(3)
+                Dim Reading As String = Res(4) * 256 + Res(3)
                 VoBox.Text = Reading
                 ' Readings below 10 or above 65530 are treated as no pack present.
                 If Val(Reading) >= 10 And Val(Reading) <= 65530 Then
@@ -555,7 +555,7 @@ Partial Public Class SerialPort
         If idf Then
             If Write(Command.Read821IDValue, 5) = Buffer.Ined Then
                 Dim Res As Byte() = Respone
-                Dim Reading As String = Val(Res(4)) * 256 + Res(3)
+                Dim Reading As String = Res(4) * 256 + Res(3)
                 ' In this branch the box is updated only for an in-range reading.
                 If Val(Reading) >= 10 And Val(Reading) <= 65530 Then
                     VoBox.Text = Reading

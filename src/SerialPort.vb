@@ -488,7 +488,7 @@ Partial Public Class SerialPort
         bR = Respone
         ' The voltage is little-endian in reply bytes 3 and 4. For example, bR(3) = &H34 and bR(4)
         ' = &H10 give 16 * 256 + 52 = 4148.
-        Dim sVolt As String = Val(bR(4)) * 256 + bR(3)
+        Dim sVolt As String = bR(4) * 256 + bR(3)
         Dim sGauge As String = Nothing
         If bf Then
             sGauge = ReadSMBusWord(9, False)
@@ -505,7 +505,7 @@ Partial Public Class SerialPort
             Application.DoEvents()
             bf = Write(Command.Read821VoltageValue, 5)
             bR = Respone
-            sVolt = Val(bR(4)) * 256 + bR(3)
+            sVolt = bR(4) * 256 + bR(3)
             sGauge = ReadSMBusWord(9, False)
             tBox.Text = sVolt & "#" & sGauge
             If Math.Abs(Val(sVolt) - Val(sGauge)) > OCV Then
@@ -540,7 +540,7 @@ Partial Public Class SerialPort
             If Write(Command.Read821IDValue, 5) = Buffer.Ined Then
                 Thread.Sleep(100)
                 Dim bR As Byte() = Respone
-                Dim sID As String = Val(bR(4)) * 256 + bR(3)
+                Dim sID As String = bR(4) * 256 + bR(3)
                 tBox.Text = sID
                 If Not (Val(sID) >= IDMin And Val(sID) <= IDMax) Then
                     TestID = False
