@@ -2,13 +2,6 @@ Imports System.Threading
 Imports System.Text
 
 Partial Public Class SerialPort
-#Region "Field"
-#Region "Private Field"
-
-#End Region
-
-#End Region
-
 #Region "BQ2084"
 
 #Region "Write EDC"

@@ -15,7 +15,7 @@ Partial Public Class SerialPort
         ' register grids. Passing DataGridView7 switches to two-grid mode, where REGISTER1 and
         ' REGISTER2 sections go to separate grids.
         Dim Varss As String
-        Dim DATAs As Integer
+        Dim Section As Integer
 
         Dim ret As Integer
 
@@ -29,7 +29,7 @@ Partial Public Class SerialPort
                 TV.SockState = 2
                 ' Column 11 receives the 1/0 star marker written for each register row.
                 .Columns(11).Name = "Remark"
-                DATAs = 0
+                Section = 0
                 ' EE is rebuilt by appending one slot per entry, so it must start empty here.
                 EE = Nothing
                 TV = Nothing
@@ -43,31 +43,31 @@ Partial Public Class SerialPort
                         ' until another section header appears.
                         If DataGridView7 Is Nothing Then
                             If InStr(Varss, "REGISTER") Then
-                                DATAs = 3
+                                Section = 3
                             End If
                         Else
                             If InStr(Varss, "REGISTER1") Then
-                                DATAs = 3
+                                Section = 3
                             End If
                             If InStr(Varss, "REGISTER2") Then
-                                DATAs = 9
+                                Section = 9
                             End If
                         End If
                         ' Modes 2, 4 and 5 have no handler below. Switching to them only ends
                         ' register or EEPROM capture.
                         If InStr(Varss, "[EEPROM Contents]") Then
-                            DATAs = 1
+                            Section = 1
                         ElseIf InStr(Varss, "[EEPROM FACTOR]") Then
-                            DATAs = 2
+                            Section = 2
                         ElseIf InStr(Varss, "[FUNCTION]") Then
-                            DATAs = 4
+                            Section = 4
                         ElseIf InStr(Varss, "[CONDITION]") Then
-                            DATAs = 5
+                            Section = 5
                         End If
                         ' Register rows are fixed-width. The name is in columns 1-26, the star in
                         ' 27-33 and the column-10 value in 34-41. Four 10-character fields start
                         ' at 42, 52, 62 and 72, and two 5-character fields at 82 and 88.
-                        If DATAs = 9 Then
+                        If Section = 9 Then
                             With DataGridView7
                                 ret = -1
                                 ' The row index follows this fixed register order, so the grid
@@ -137,7 +137,7 @@ Dis:
                         End If
                         ' Same layout and row order as the second grid above, written to
                         ' DataGridView4.
-                        If DATAs = 3 Then
+                        If Section = 3 Then
                             With DataGridView4
                                 ret = -1
                                 Select Case Mid(Varss, 1, 26).Trim
@@ -193,7 +193,7 @@ Dis:
 Dis0:
                             End With
                         End If
-                        If DATAs = 1 Then
+                        If Section = 1 Then
                             ' Only lines with "=" count, so the section header itself is skipped.
                             ' For example, "0x10 = 1234" is listed as "0X10 = 1234" and stored in
                             ' EE as "1234".

@@ -118,7 +118,7 @@ Partial Public Class SerialPort
         Set821Mos(Mos.ChgMosOn)
 
         Thread.Sleep(50)
-        Dim ij As New UInt16
+        Dim ij As UInt16
         Do
             Set821Mos(Mos.ChgMosOn)
 
